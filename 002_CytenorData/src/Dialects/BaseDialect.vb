@@ -101,7 +101,7 @@ Namespace Dialects
                     athom &= "'%" & literal & "%'"
                 Case RelOps.In
                     athom &= "(" & values & ")"
-                Case RelOps.IsNull
+                Case RelOps.IsNull, RelOps.NotIsNull
                     athom &= ""
                 Case Else
                     If addQoutesToValue Then
