@@ -252,7 +252,7 @@ Namespace Servicios
                         With Manager.Query
                             .Update("PASSWORD", row("NEW_PASSWORD").ToString())
                             .From("T_USER")
-                            .Where("USER_ID", QueryBuilder.RelOps.Equal, row("OWNER_USER_ID").ToString())
+                            .Where("USER_ID", QueryBuilder.RelOps.Equals, row("OWNER_USER_ID").ToString())
                         End With
                         Manager.ExecuteNonQuery(intTransacion)
 

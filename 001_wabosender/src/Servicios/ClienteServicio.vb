@@ -285,17 +285,17 @@ Namespace Servicios
                 .Update("PRIORITY", dr("PRIORITY"))
                 .Update("DEACTIVATE", dr("DEACTIVATE").ToString)
                 .Update("DEACTIVATE_COMMENT", dr("DEACTIVATE_COMMENT").ToString)
-                .Where("CUSTOMER_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, dr("CUSTOMER_ID").ToString)
-                .Where("ROUTE_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, strIdRuta)
+                .Where("CUSTOMER_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, dr("CUSTOMER_ID").ToString)
+                .Where("ROUTE_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, strIdRuta)
                 ' The row's own company id takes precedence. The parameter is used only when the
                 ' table has no such column.
                 If dr.Table.Columns.Contains("system_company_id") Then
-                    .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, dr("SYSTEM_COMPANY_ID").ToString)
+                    .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, dr("SYSTEM_COMPANY_ID").ToString)
                 Else
-                    .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, strIdEmpresa)
+                    .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, strIdEmpresa)
                 End If
-                .Where("DAY_", Cytenor.Data.QueryBuilder.RelOps.Equal, dr("DAY_").ToString, False)
-                .Where("WEEK_", Cytenor.Data.QueryBuilder.RelOps.Equal, dr("WEEK_").ToString, False)
+                .Where("DAY_", Cytenor.Data.QueryBuilder.RelOps.Equals, dr("DAY_").ToString, False)
+                .Where("WEEK_", Cytenor.Data.QueryBuilder.RelOps.Equals, dr("WEEK_").ToString, False)
             End With
             DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)
         End Sub

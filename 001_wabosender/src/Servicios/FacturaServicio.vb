@@ -1260,11 +1260,11 @@ Namespace Servicios
                With Manager.Query
                     .From("T_ESFA_CONDO_HIST_MST")
                     .Select("DOC_ENTRY")
-                    .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, drch("SYSTEM_COMPANY_ID").ToString)
-                    .Where("CONDO_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, drch("CONDO_ID").ToString)
-                    .Where("YEAR", Cytenor.Data.QueryBuilder.RelOps.Equal, Convert.ToString(drch("YEAR")))
-                    .Where("MONTH", Cytenor.Data.QueryBuilder.RelOps.Equal, drch("MONTH").ToString)
-                    .Where("METER_ID", Cytenor.Data.QueryBuilder.RelOps.Equal, drch("METER_ID").ToString)
+                    .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, drch("SYSTEM_COMPANY_ID").ToString)
+                    .Where("CONDO_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, drch("CONDO_ID").ToString)
+                    .Where("YEAR", Cytenor.Data.QueryBuilder.RelOps.Equals, Convert.ToString(drch("YEAR")))
+                    .Where("MONTH", Cytenor.Data.QueryBuilder.RelOps.Equals, drch("MONTH").ToString)
+                    .Where("METER_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, drch("METER_ID").ToString)
                End With
                Return Manager.GetDatatable(idTransaccion).Rows.Count > 0
           End Function

@@ -126,10 +126,10 @@ Namespace Servicios
                 .From("T_SALE_GOAL_X_FAMILY ")
                 .Update("CURR_QTY", dr("CURR_QTY"))
                 .Update("CURR_AMOUNT", dr("CURR_AMOUNT"))
-                .Where("SALE_GOAL_ID", QueryBuilder.RelOps.Eq, CStr(dr("SALE_GOAL_ID")), False)
-                .Where("ROUTE_ID", QueryBuilder.RelOps.Eq, strIdRuta)
-                .Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Eq, strIdEmpresa)
-                .Where("FAMILY_ID", QueryBuilder.RelOps.Eq, dr("FAMILY_ID").ToString)
+                .Where("SALE_GOAL_ID", QueryBuilder.RelOps.Equals, CStr(dr("SALE_GOAL_ID")), False)
+                .Where("ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta)
+                .Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa)
+                .Where("FAMILY_ID", QueryBuilder.RelOps.Equals, dr("FAMILY_ID").ToString)
             End With
 
             DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)

@@ -166,7 +166,7 @@ Namespace Util
         ''' keys must exist, since ToString on a missing setting throws. The mail quotes the id
         ''' returned by the log, or 0 when logging is off.
         ''' </summary>
-        Public Shared Sub RegistrarError(ByVal mensaje As String, ByVal metodo As String, ByVal excepcion As Exception, ByRef man As Cytenor.Application.Data.DBManager)
+        Public Shared Sub RegistrarError(ByVal mensaje As String, ByVal metodo As String, ByVal excepcion As Exception, ByRef man As Cytenor.Application.eSFA.Data.DBManager)
             Dim lastQuery As String
             Dim eventDate As DateTime
             Dim exceptionMessage As String

@@ -6,7 +6,7 @@ Public Class OracleManager
     Inherits DBManager
 
     Public Shared ReadOnly Odbc As String = If(Environment.GetEnvironmentVariable("ESFA_ODBC"),
-        "Server=127.0.0.1;Driver={MariaDB Unicode};Database=esfa;Port=3306;User=esfa;Password=esfa;Option=3")
+        "Server=127.0.0.1;Driver={MariaDB Unicode};Database=esfa;Port=3306;User=esfa;Password=esfa;Option=67108867")
 
     Protected Overrides ReadOnly Property ConnectionString As String
         Get
