@@ -1,11 +1,12 @@
 Imports System.Configuration
+Imports System.Net.Configuration
 Imports System.Net.Mail
 Imports Cytenor.Application.eSFA.Data
 
 Namespace Servicios
     ''' <summary>
-    ''' Mails a text from MailFrom to MailTo (app settings) through the SMTP settings of the
-    ''' configuration file (system.net/mailSettings).
+    ''' Mails a text to MailTo (app settings) with the SMTP settings of the configuration file
+    ''' (system.net/mailSettings/smtp), which Mono's SmtpClient does not read by itself.
     ''' </summary>
     Public Class EmailSvc
 
@@ -13,8 +14,11 @@ Namespace Servicios
         End Sub
 
         Public Sub sendMail(ByVal text As String)
-            Using mail As New MailMessage(ConfigurationManager.AppSettings("MailFrom"), ConfigurationManager.AppSettings("MailTo"), "Cytenor Data Sender", text)
+            Dim smtp As SmtpSection = CType(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), SmtpSection)
+            Using mail As New MailMessage(smtp.From, ConfigurationManager.AppSettings("MailTo"), "Cytenor Data Sender", text)
                 Using client As New SmtpClient()
+                    client.DeliveryMethod = smtp.DeliveryMethod
+                    client.PickupDirectoryLocation = smtp.SpecifiedPickupDirectory.PickupDirectoryLocation
                     client.Send(mail)
                 End Using
             End Using

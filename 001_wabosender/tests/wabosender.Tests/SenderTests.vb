@@ -1,0 +1,44 @@
+Public Class SenderTests
+
+    <Fact>
+    Public Sub AnotherProcessOfTheSameNameCountsAsRunning()
+        Dim copia As String = IO.Path.Combine(IO.Path.GetTempPath(), "esfa" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        File.Copy("/bin/sleep", copia)
+        Shell("chmod +x " & copia, AppWinStyle.Hide, True)
+        Using primero = Process.Start(copia, "5")
+            Assert.False(ProccessCheck.Procces.IsAlreadyRunning(primero))
+            Using segundo = Process.Start(copia, "5")
+                Assert.True(ProccessCheck.Procces.IsAlreadyRunning(primero))
+                segundo.Kill()
+            End Using
+            primero.Kill()
+        End Using
+        File.Delete(copia)
+    End Sub
+
+    <Fact>
+    Public Sub RegistrarErrorStoresTheFailureAndMailsIt()
+        Directory.CreateDirectory("/tmp/esfa-mail")
+        Dim antes As Integer = Directory.GetFiles("/tmp/esfa-mail").Length
+        Util.Helper.RouteId = "R9"
+        Util.Helper.RegistrarError("al enviar", "Metodo", New InvalidOperationException("fallo 'x'"), Db)
+
+        Dim fila As DataRow = Filas("select * from t_failure_log order by id desc").Rows(0)
+        Assert.Equal("fallo 'x' - al enviar", fila("message"))
+        Assert.Equal("System.InvalidOperationException", fila("exception_type"))
+        Assert.Equal("Metodo", fila("origin_method"))
+        Dim correo As String = Directory.GetFiles("/tmp/esfa-mail").OrderBy(Function(f) File.GetLastWriteTime(f)).Last()
+        Assert.Equal(antes + 1, Directory.GetFiles("/tmp/esfa-mail").Length)
+        Dim texto As String = File.ReadAllText(correo)
+        Assert.Contains("Ruta: R9", texto)
+        Assert.Contains("Referencia: " & fila("id").ToString(), texto)
+    End Sub
+
+    <Fact>
+    Public Sub LogErrorsAreStoredWithoutQuotes()
+        Dim texto As String = "error de 'prueba' " & Guid.NewGuid().ToString()
+        Call New ErrorService(Db).AddNewError(texto)
+        Assert.Equal(1, Filas("select id from t_proc_error where description = '" & texto.Replace("'", "") & "'").Rows.Count)
+    End Sub
+
+End Class
