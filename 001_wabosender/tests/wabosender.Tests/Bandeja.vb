@@ -2,6 +2,9 @@ Imports System.Configuration
 Imports System.Threading
 Imports wa_bo_sender.DTO
 
+' The tests share one database and the program's settings: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Inbox folders, packages as the handhelds send them, and a run of one package through
 ' ProcessFileService as ProcessService sets it up.
 Public Module Bandeja

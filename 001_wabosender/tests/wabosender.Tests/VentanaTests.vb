@@ -65,7 +65,7 @@ Public Class Ventana
     End Function
 End Class
 
-<Collection("db")>
+
 Public Class VentanaTests
 
     <Fact>
