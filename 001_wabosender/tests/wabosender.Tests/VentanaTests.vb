@@ -22,19 +22,11 @@ Public Class Ventana
         End Get
     End Property
 
-    Public Sub Detener()
-        Timer1.Enabled = False
-    End Sub
-
     Public Sub Reenviar(ByVal nombre As String)
         For Each item As ListViewItem In UiErrors.Items
             item.Checked = (item.Text = nombre)
         Next
         UiResend.PerformClick()
-    End Sub
-
-    Public Sub Recuperar()
-        UiRecovery.PerformClick()
     End Sub
 
     Public Function Listas() As String()
@@ -100,12 +92,12 @@ Public Class VentanaTests
             v.Reenviar("reenvio")
             Assert.True(v.Esperar(Function() File.Exists(b & "processed/reenvio.zip"), 30), v.Registro)
 
-            v.Detener()
+            ' A pass that finds packages left in processing stops, and the recovery moves them and
+            ' the temp copies back to pending, from where they are processed.
             Paquete(New DataSet("t"), b & "temp/", "a.zip")
             Paquete(New DataSet("p"), b & "processing/", "a.zip")
             Paquete(New DataSet("p"), b & "processing/", "b.zip")
-            v.Recuperar()
-            Assert.Equal({"a.zip", "b.zip"}, Directory.GetFiles(b & "pending").Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+            Assert.True(v.Esperar(Function() File.Exists(b & "processed/a.zip") AndAlso File.Exists(b & "processed/b.zip"), 30), v.Registro)
             Assert.Empty(Directory.GetFiles(b & "processing"))
             Assert.Empty(Directory.GetFiles(b & "temp"))
             Assert.Contains("Proceso de recuperación Finalizado", v.Registro)
