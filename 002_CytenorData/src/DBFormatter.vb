@@ -25,17 +25,18 @@ Public Class DBFormatter
     End Function
 
     Public Function FormatDate(ByVal value As Object) As String
-        If IsEmpty(value) Then Return "NULL"
-        Dim d As Date
-        If Not ToDate(value, d) Then Return value.ToString()
-        Return Manager.SQLDialect.FunctionConvertToDate("'" & d.ToString(Manager.DateSystemFormat, CultureInfo.InvariantCulture) & "'")
+        Return FechaLiteral(value, Manager.DateSystemFormat, AddressOf Manager.SQLDialect.FunctionConvertToDate)
     End Function
 
     Public Function FormatTime(ByVal value As Object) As String
+        Return FechaLiteral(value, Manager.TimeSystemFormat, AddressOf Manager.SQLDialect.FunctionConvertToTime)
+    End Function
+
+    Private Function FechaLiteral(ByVal value As Object, ByVal formato As String, ByVal convertir As Func(Of String, String)) As String
         If IsEmpty(value) Then Return "NULL"
         Dim d As Date
         If Not ToDate(value, d) Then Return value.ToString()
-        Return Manager.SQLDialect.FunctionConvertToTime("'" & d.ToString(Manager.TimeSystemFormat, CultureInfo.InvariantCulture) & "'")
+        Return convertir("'" & d.ToString(formato, CultureInfo.InvariantCulture) & "'")
     End Function
 
     Public Function FormatNumeric(ByVal value As Object) As String
