@@ -110,7 +110,9 @@ Public Module Bandeja
         Dim config As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         config.AppSettings.Settings(clave).Value = valor
         config.Save(ConfigurationSaveMode.Modified)
-        ConfigurationManager.RefreshSection("appSettings")
+        ' Mono's RefreshSection leaves the loaded file in place: dropping it makes the next read load it anew.
+        Dim sistema As Object = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+        sistema.GetType().GetField("cfg", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(sistema, Nothing)
     End Sub
 
 End Module
