@@ -34,12 +34,6 @@ Public Class FacturasTests
 
     ' Bandeja.Ajuste saves the setting, but under Mono RefreshSection does nothing: the client
     ' configuration system keeps the file it read (field cfg) until it is dropped to be read again.
-    Private Shared Sub Ajustar(ByVal clave As String, ByVal valor As String)
-        Ajuste(clave, valor)
-        Dim sistema As Object = GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
-        sistema.GetType().GetField("cfg", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(sistema, Nothing)
-    End Sub
-
     Public Sub New()
         For Each t In {"t_invoice", "t_invoice_row", "t_credit_note", "t_credit_note_row", "t_inv_lots_x_row", "t_inv_serie_x_row", "t_electronic_transaction", "t_epin_transaction", "t_invoice_x_cond_group", "t_promo_max_qty", "t_esfa_condo_hist_mst", "t_esfa_prop_hist_mst"}
             Db.ExecuteNonQuery("delete from " & t & " where system_company_id = 'E5'", -1)
@@ -97,8 +91,8 @@ Public Class FacturasTests
     <Fact>
     Public Sub WithFelACancelledInvoiceIsUpdatedWithoutLinesAgain()
         Try
-            Ajustar("FEL", "Y")
-            Ajustar("times_printed", "1")
+            Ajuste("FEL", "Y")
+            Ajuste("times_printed", "1")
             Dim ds As DataSet = Facturas("R5C", "invoices", Doc(1, 5301))
             ds.Tables("t_invoice").Rows(0)("times_printed") = 2
             Tabla(ds, "t_fel", Fel, {1, 5301, "A5", "A", "R5C"})
@@ -108,8 +102,8 @@ Public Class FacturasTests
             ds.Tables("t_fel").Rows(0)("fel_estado") = "I"
             Correr(ds, "f5f.zip")
         Finally
-            Ajustar("FEL", "")
-            Ajustar("times_printed", "0")
+            Ajuste("FEL", "")
+            Ajuste("times_printed", "0")
         End Try
 
         Assert.Equal("Y|Anulada|A5|5302|2024-05-06 07:08:09|2|1|I", Valor("select i.canceled, i.reason_description, i.target_series, i.target_doc_num, to_char(i.cancel_date, 'YYYY-MM-DD HH24:MI:SS'), i.times_printed, (select count(*) from t_invoice_row r where r.system_company_id = 'E5'), f.fel_estado from t_invoice i join t_fel f on f.doc_entry = i.doc_entry where i.system_company_id = 'E5'"))
