@@ -127,9 +127,9 @@ Namespace Servicios
                           ByVal table As String)
 
       builder.Length = 0
-      builder.Append("insert into  (")
+      builder.Append("insert into ")
       builder.Append(table)
-      builder.Append("card_code,")
+      builder.Append(" (card_code,")
       builder.Append("item_code,")
       builder.Append("system_company_id,")
       builder.Append("avg_qty,")
@@ -184,6 +184,7 @@ Namespace Servicios
               'Actulizo Drop_Size Manual
               If Not UpdateDropSize(builder, row, routeId, intIdTransaccion) Then
                 InsertDropSize(builder, row, routeId)
+                Manager.ExecuteNonQuery(builder.ToString, intIdTransaccion)
               End If
 
             Next
@@ -206,6 +207,7 @@ Namespace Servicios
               If Not UpdateAvgSale(builder, row, routeId, tabla, intIdTransaccion) Then
                 tabla = "t_avg_sale"
                 InsertAvgSale(builder, row, routeId, tabla)
+                Manager.ExecuteNonQuery(builder.ToString, intIdTransaccion)
               End If
 
             Next
@@ -227,6 +229,7 @@ Namespace Servicios
               If Not UpdateAvgSale(builder, row, routeId, tabla, intIdTransaccion) Then
                 tabla = "t_avg_sale_order"
                 InsertAvgSale(builder, row, routeId, tabla)
+                Manager.ExecuteNonQuery(builder.ToString, intIdTransaccion)
               End If
 
             Next

@@ -751,7 +751,7 @@ Namespace Servicios
                     Return Nothing
                 End If
             Else
-                If CType(row("status"), String) Is "DEL" Then
+                If CType(row("status"), String) = "DEL" Then
                     builder.Length = 0
                     builder.Append(" delete from t_customer_pop ")
                     builder.Append(" where customer_id = '")
@@ -763,15 +763,21 @@ Namespace Servicios
                     builder.Append("' ")
                     Return builder.ToString()
 
-                ElseIf CType(row("status"), String) Is "UPD" Then
+                ElseIf CType(row("status"), String) = "UPD" Then
                     builder.Length = 0
                     builder.Append(" update t_customer_pop set ")
                     builder.Append(" on_hand = ")
                     builder.Append(FormatD((row("on_hand")), Util.Common.Format.Numeric, "NULL"))        '8
                     builder.Append(" , last_date = ")
                     builder.Append(FormatD((row("last_date")), Util.Common.Format.Date, "NULL"))         '10
-                    builder.Append(" , status = '")
-                    builder.Append(FormatD((row("status")), Util.Common.Format.Date, "NULL"))
+                    builder.Append(" , status = ")
+                    builder.Append(FormatD((row("status")), Util.Common.Format.String, "NULL"))
+                    builder.Append(" where customer_id = '")
+                    builder.Append(row("customer_id").ToString().Replace("'", "''"))
+                    builder.Append("' and item_id = '")
+                    builder.Append(row("item_id").ToString().Trim().Replace("'", "''"))
+                    builder.Append("' and warehouse_id = '")
+                    builder.Append(row("warehouse_id").ToString().Trim().Replace("'", "''"))
                     builder.Append("' ")
                     Return builder.ToString()
                 Else
@@ -797,7 +803,7 @@ Namespace Servicios
                     builder.Append(",")
                     builder.Append(FormatD((row("item_id")), Util.Common.Format.String, "NULL"))              '4
                     builder.Append(",")
-                    builder.Append(FormatD((row("description")), Util.Common.Format.Numeric, "NULL"))         '4
+                    builder.Append(FormatD((row("description")), Util.Common.Format.String, "NULL"))          '4
                     builder.Append(",")
                     builder.Append(FormatD((row("warehouse_id")), Util.Common.Format.String, "NULL"))         '5
                     builder.Append(",")
