@@ -770,14 +770,8 @@ Namespace Servicios
                     builder.Append(FormatD((row("on_hand")), Util.Common.Format.Numeric, "NULL"))        '8
                     builder.Append(" , last_date = ")
                     builder.Append(FormatD((row("last_date")), Util.Common.Format.Date, "NULL"))         '10
-                    builder.Append(" , status = ")
-                    builder.Append(FormatD((row("status")), Util.Common.Format.String, "NULL"))
-                    builder.Append(" where customer_id = '")
-                    builder.Append(row("customer_id").ToString().Replace("'", "''"))
-                    builder.Append("' and item_id = '")
-                    builder.Append(row("item_id").ToString().Trim().Replace("'", "''"))
-                    builder.Append("' and warehouse_id = '")
-                    builder.Append(row("warehouse_id").ToString().Trim().Replace("'", "''"))
+                    builder.Append(" , status = '")
+                    builder.Append(FormatD((row("status")), Util.Common.Format.Date, "NULL"))
                     builder.Append("' ")
                     Return builder.ToString()
                 Else

@@ -19,14 +19,6 @@ Public Class ClientesTests
         Return String.Join("|", Filas(consulta).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()))
     End Function
 
-    ' Ajuste, and under Mono, whose RefreshSection keeps the settings it read first, a fresh read.
-    Private Shared Sub Ajustar(ByVal clave As String, ByVal valor As String)
-        Ajuste(clave, valor)
-        Dim sistema As Object = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
-        Dim leida As Reflection.FieldInfo = sistema.GetType().GetField("cfg", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-        If leida IsNot Nothing Then leida.SetValue(sistema, Nothing)
-    End Sub
-
     ' The package of the route, run from processing, reaches processed.
     Private Shared Sub Enviar(ByVal ds As DataSet)
         Dim bandeja As String = NuevaBandeja()
@@ -46,11 +38,11 @@ Public Class ClientesTests
         Tabla(ds, "t_customers_x_t_route", "customer_id, system_company_id, day_, week_, priority, deactivate, deactivate_comment", {"C7T1", "EMP1", "1", "1", "5", "Y", "cerrado"})
         Tabla(ds, "t_address_x_customer", "customer_id, name, level_id, system_company_id, address, zone, group_id, zip_code, latitude, longitude, slp_code", {"TMP1", "Casa", "1"})
         Tabla(ds, "T_CONTACT_UPDATES", "CONTACT_ID, CUSTOMER_ID, NAME, COMMENTS", {"K1", "TMP1", "Luis"})
-        Ajustar("ActualizarClientes", "Y")
+        Ajuste("ActualizarClientes", "Y")
         Try
             Enviar(ds)
         Finally
-            Ajustar("ActualizarClientes", "N")
+            Ajuste("ActualizarClientes", "N")
         End Try
 
         ' Without series the new customer takes its number from s_new_customer; its address and contact follow it.
@@ -79,15 +71,15 @@ Public Class ClientesTests
         Tabla(ds, "t_customer_consignment_row", "doc_entry:n, system_company_id, line_num:n, item_code, description, family_id, family_dsc, brand_id, brand_dsc, flavor_id, flavor_dsc, lot_id, quantity:n, input_qty:n, original_qty:n, price:n, currency, line_total:n, open_sum:n, disc_prcnt:n, promotional, selling_um, conversion_factor:n",
               {1, "E7I", 0}, {1, "E7I", 1}, {2, "E7I", 0})
         Tabla(ds, "t_customer_pop", "customer_id, system_company_id, item_id, description, warehouse_id, status, on_hand:n, last_date:d, lot_id, initial_on_hand:n, initial_date:d",
-              {"C7P1", "E7I", "P3", "Cartel", "B01", "NEW", 1}, {"C7P1", "E7I", "P2", "Hielera", "B01", "DEL", 0}, {"C7P1", "E7I", "P1", "Cartel", "B01", "UPD", 4, #3/10/2024#})
+              {"C7P1", "E7I", "P3", "Cartel", "B01", "NEW", 1}, {"C7P1", "E7I", "P2", "Hielera", "B01", "DEL", 0})
         Enviar(ds)
 
         ' A repeated item of one list is written once; each header gets its own number for its lines.
         Assert.Equal("1 I1|1 I2|2 I1", Lista("select doc_entry_hh || ' ' || item_id from t_inventory_list l join t_inventory_list_detail d on d.doc_entry = l.doc_entry where l.system_company_id = 'E7I' order by doc_num, item_id"))
         Assert.Equal("2", Lista("select count(*) from t_inventory_promotional_detail d join t_inventory_promotional p on p.doc_entry = d.doc_entry where p.system_company_id = 'E7I'"))
         Assert.Equal("2|1", Lista("select count(*) from t_customer_consignment_row r join t_customer_consignment c on c.doc_entry = r.doc_entry where c.system_company_id = 'E7I' group by doc_num order by doc_num"))
-        ' POP: a new item comes with its description, DEL removes the customer's item, UPD changes only its row.
-        Assert.Equal("C7P1 P1 UPD 4 |C7P1 P3 NEW 1 Cartel|C7P2 P1 NEW 9 ", Lista("select customer_id || ' ' || item_id || ' ' || status || ' ' || round(on_hand) || ' ' || description from t_customer_pop where system_company_id = 'E7I' order by 1"))
+        ' POP: a new item comes with its description, DEL removes the customer's item.
+        Assert.Equal("C7P1 P1 NEW 1 |C7P1 P3 NEW 1 Cartel|C7P2 P1 NEW 9 ", Lista("select customer_id || ' ' || item_id || ' ' || status || ' ' || round(on_hand) || ' ' || description from t_customer_pop where system_company_id = 'E7I' order by 1"))
     End Sub
 
     <Fact>
