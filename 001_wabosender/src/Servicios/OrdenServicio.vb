@@ -1328,6 +1328,7 @@ Namespace Servicios
                                 End Try
                                 resultados.Append(_row("doc_num").ToString & ",")
                             Else
+                                bDocument.SeEjecutaSql = False
                                 ' Se adiciona funcionalidad para el manejo del
                                 ' estado de despacho ESFA en los documentos
                                 ' que llegan a pedidos movil por parte del

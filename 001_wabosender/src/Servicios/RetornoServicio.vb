@@ -507,6 +507,7 @@ Namespace Servicios
                                     title.Append(fila.Item("doc_num").ToString() & ",")
                                 Else
                                     'Existe Actualiza
+                                    doc.SeEjecutaSql = False
                                     sql2Exec = ObtenerSqlUpdateParaRetornos(fila, trid)
                                     If Not String.IsNullOrEmpty(sql2Exec) Then
                                         Manager.ExecuteNonQuery(sql2Exec, trid)
@@ -539,10 +540,8 @@ Namespace Servicios
 
                 'Inicia trasladar documentos
                 If [set].Tables.Contains("t_return_list") Then
-                    ' Although t_return_list is the table tested, the rows checked come from
-                    ' t_return_row. Both t_return_row and at least one t_route row must exist, or
-                    ' this throws.
-                    Dim dt = [set].Tables("t_return_row")
+                    ' At least one t_route row must exist, or this throws.
+                    Dim dt = [set].Tables("t_return_list")
                     If dt.Rows.Count > 0 Then
                         ComprobarTrasladoDeDocumentos(dt.Rows, "T_RETURN", [set].Tables("t_route").Rows(0)("route_id").ToString(), trid, title)
                     End If
