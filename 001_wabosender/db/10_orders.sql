@@ -15,23 +15,23 @@ create table t_route (
 );
 
 create table t_user (
-  user_id varchar2(20) primary key,
+  user_id varchar2(50) primary key,
   first_name varchar2(100),
   last_name varchar2(100),
-  password varchar2(100)
+  password varchar2(200)
 );
 
 create table t_customer (
   system_company_id varchar2(20),
-  customer_id varchar2(30),
+  customer_id varchar2(50),
   channel_id varchar2(20),
-  nit varchar2(30),
+  nit varchar2(50),
   name varchar2(200),
   company_name varchar2(200),
   trade_name varchar2(200),
   contact_person varchar2(200),
-  address varchar2(400),
-  address2 varchar2(400),
+  address varchar2(500),
+  address2 varchar2(500),
   zone varchar2(50),
   village varchar2(100),
   phones varchar2(100),

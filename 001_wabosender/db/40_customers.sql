@@ -1,25 +1,6 @@
 -- Tables of the sets customers, inventory_task, datawarehouse, log and survey_result
 -- (ClienteServicio, InventarioServicio, AnalisisServicio, BitacoraServicio, EncuestaServicio).
--- t_customer and T_USER are shared with the other sets: only the columns these services use.
-
-create table if not exists t_customer (
-  customer_id varchar2(50) primary key,
-  nit varchar2(50),
-  name varchar2(200),
-  company_name varchar2(200),
-  trade_name varchar2(200),
-  contact_person varchar2(200),
-  address varchar2(500),
-  address2 varchar2(500),
-  zone varchar2(50),
-  village varchar2(100),
-  phones varchar2(100)
-);
-
-create table if not exists t_user (
-  user_id varchar2(50) primary key,
-  password varchar2(200)
-);
+-- t_customer and T_USER, which they share with the orders, are in 10_orders.sql.
 
 -- customers
 create sequence s_new_customer start with 1;

@@ -29,7 +29,7 @@ Public Class ClientesTests
     <Fact>
     Public Sub ClientesNuevosYConocidos()
         Borrar("route_id = 'R7C'", "t_new_customer", "t_display_adversiting", "t_address_x_customer", "t_contact_updates", "t_customers_x_t_route")
-        Sql("delete from t_customer where customer_id = 'C7T1'", "insert into t_customer (customer_id, name) values ('C7T1', 'Antes')",
+        Sql("delete from t_customer where customer_id = 'C7T1'", "insert into t_customer (system_company_id, customer_id, name) values ('E7', 'C7T1', 'Antes')",
             "insert into t_customers_x_t_route values ('C7T1', 'R7C', 'EMP1', 1, 1, 1, 'N', null)")
         Dim ds As DataSet = NuevoPaquete("R7C", "customers")
         Tabla(ds, "t_display_adversiting", "route_id, customer_id, date_:d, system_company_id, day_2, week, status_2, slp_code", {"R7C", "C7T1"})
@@ -100,7 +100,7 @@ Public Class ClientesTests
     <Fact>
     Public Sub BitacoraClaveYReportes()
         Borrar("route_id = 'R7L'", "t_log_hh", "t_report")
-        Sql("delete from t_password_log where owner_user_id = 'U7L'", "delete from t_user where user_id = 'U7L'", "insert into t_user values ('U7L', 'vieja')")
+        Sql("delete from t_password_log where owner_user_id = 'U7L'", "delete from t_user where user_id = 'U7L'", "insert into t_user (user_id, password) values ('U7L', 'vieja')")
         Dim ds As DataSet = NuevoPaquete("R7L", "log")
         Tabla(ds, "t_log_hh", "route_id, card_code, supervisor_id, start_date:d, longitude:n, latitude:n, system_company_id, card_name, address, event_id, event_description, route_description, slp_code, slp_name, supervisor_name, route_kind_id, route_channel_id, end_date:d, route_date:d, key1, key2, key3, key4, date_key1:d",
               {"R7L", "C7L1", Nothing, #3/1/2024 8:00#, -90.5123, 14.6234}, {"R7L", "C7L2", "S1"})
@@ -128,7 +128,7 @@ Public Class ClientesTests
     ' A mistake in each set: its rows are rolled back, its message raised, the package goes to errors.
     <Fact>
     Public Sub ErroresDeshacenCadaSet()
-        Sql("delete from t_user where user_id = 'U7E'", "insert into t_user values ('U7E', 'vieja')")
+        Sql("delete from t_user where user_id = 'U7E'", "insert into t_user (user_id, password) values ('U7E', 'vieja')")
         Dim ds As DataSet = NuevoPaquete("R7E", "customers", "inventory_task", "log", "survey_result")
         Tabla(ds, "t_display_adversiting", "route_id, date_:d, system_company_id, customer_id, day_2, week, status_2, slp_code", {"R7E"})
         Tabla(ds, "T_CONTACT_UPDATES", "CONTACT_ID, CUSTOMER_ID, NAME, COMMENTS", {"K1", "C7E1", New String("x"c, 300)})

@@ -30,12 +30,6 @@ Public Class OrdenesTests
 
     ' Mono's configuration system keeps the settings it read first (its RefreshSection does
     ' nothing): after Ajuste they are dropped, to be read again from the file.
-    Private Shared Sub Poner(ByVal clave As String, ByVal valor As String)
-        Ajuste(clave, valor)
-        Dim sistema As Object = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
-        sistema.GetType().GetField("cfg", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(sistema, Nothing)
-    End Sub
-
     Private Shared Function Textos(ByVal sql As String) As String()
         Return Filas(sql).Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray()
     End Function
@@ -89,8 +83,8 @@ Public Class OrdenesTests
 
     <Fact>
     Public Sub PorCanalRequestsStockOfTheChannelAndDespachoUpdatesTheOrder()
-        Poner("PorCanal", "Y")
-        Poner("DespachoEsfa", "Y")
+        Ajuste("PorCanal", "Y")
+        Ajuste("DespachoEsfa", "Y")
         Try
             Dim ds As DataSet = NuevoPaquete("R4", "sale_orders")
             Dim pedidos As DataTable = Tabla(ds, "t_sale_order", Orden, Doc(1, 4011, "N", "N"), Doc(2, 4012, "N", "N"))
@@ -105,8 +99,8 @@ Public Class OrdenesTests
             Enviado(ds)
             Assert.Equal({"Y0", "N1"}, Textos("select canceled || esfa_status from t_sale_order where series = '" & S & "' order by doc_num"))
         Finally
-            Poner("PorCanal", "N")
-            Poner("DespachoEsfa", "N")
+            Ajuste("PorCanal", "N")
+            Ajuste("DespachoEsfa", "N")
         End Try
     End Sub
 

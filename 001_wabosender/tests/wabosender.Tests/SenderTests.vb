@@ -5,9 +5,18 @@ Public Class SenderTests
         Dim copia As String = IO.Path.Combine(IO.Path.GetTempPath(), "esfa" & Guid.NewGuid().ToString("N").Substring(0, 8))
         File.Copy("/bin/sleep", copia)
         Shell("chmod +x " & copia, AppWinStyle.Hide, True)
-        Using primero = Process.Start(copia, "5")
+        ' Started, and past the exec that gives the process its name.
+        Dim iniciar = Function() As Process
+                          Dim p As Process = Process.Start(copia, "5")
+                          Do Until p.ProcessName = IO.Path.GetFileName(copia)
+                              Threading.Thread.Sleep(20)
+                              p.Refresh()
+                          Loop
+                          Return p
+                      End Function
+        Using primero = iniciar()
             Assert.False(ProccessCheck.Procces.IsAlreadyRunning(primero))
-            Using segundo = Process.Start(copia, "5")
+            Using segundo = iniciar()
                 Assert.True(ProccessCheck.Procces.IsAlreadyRunning(primero))
                 segundo.Kill()
             End Using
