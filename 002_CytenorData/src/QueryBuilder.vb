@@ -51,16 +51,82 @@ Public Class QueryBuilder
         Public value As String
     End Class
 
-    Friend DeleteActive As Boolean
-    Friend SelectDistinct As Boolean
-    Friend SelectList As New List(Of String)
-    Friend FromList As New List(Of String)
-    Friend JoinList As New List(Of String)
-    Friend WhereList As New List(Of WhereNode)
-    Friend GroupByList As New List(Of String)
-    Friend OrderByList As New List(Of OrderByItem)
-    Friend InsertList As New List(Of InsertItem)
-    Friend UpdateList As New List(Of String)
+    ' The parts of the statement that a thread is building: the program sends several packages at
+    ' once, each on its own thread, through one manager.
+    Private Class Partes
+        Public DeleteActive As Boolean
+        Public SelectDistinct As Boolean
+        Public ReadOnly SelectList As New List(Of String)
+        Public ReadOnly FromList As New List(Of String)
+        Public ReadOnly JoinList As New List(Of String)
+        Public ReadOnly WhereList As New List(Of WhereNode)
+        Public ReadOnly GroupByList As New List(Of String)
+        Public ReadOnly OrderByList As New List(Of OrderByItem)
+        Public ReadOnly InsertList As New List(Of InsertItem)
+        Public ReadOnly UpdateList As New List(Of String)
+    End Class
+
+    Private ReadOnly PorHilo As New Threading.ThreadLocal(Of Partes)(Function() New Partes())
+
+    Friend ReadOnly Property DeleteActive As Boolean
+        Get
+            Return PorHilo.Value.DeleteActive
+        End Get
+    End Property
+
+    Friend ReadOnly Property SelectDistinct As Boolean
+        Get
+            Return PorHilo.Value.SelectDistinct
+        End Get
+    End Property
+
+    Friend ReadOnly Property WhereList As List(Of WhereNode)
+        Get
+            Return PorHilo.Value.WhereList
+        End Get
+    End Property
+
+    Friend ReadOnly Property OrderByList As List(Of OrderByItem)
+        Get
+            Return PorHilo.Value.OrderByList
+        End Get
+    End Property
+
+    Friend ReadOnly Property InsertList As List(Of InsertItem)
+        Get
+            Return PorHilo.Value.InsertList
+        End Get
+    End Property
+
+    Friend ReadOnly Property SelectList As List(Of String)
+        Get
+            Return PorHilo.Value.SelectList
+        End Get
+    End Property
+
+    Friend ReadOnly Property FromList As List(Of String)
+        Get
+            Return PorHilo.Value.FromList
+        End Get
+    End Property
+
+    Friend ReadOnly Property JoinList As List(Of String)
+        Get
+            Return PorHilo.Value.JoinList
+        End Get
+    End Property
+
+    Friend ReadOnly Property GroupByList As List(Of String)
+        Get
+            Return PorHilo.Value.GroupByList
+        End Get
+    End Property
+
+    Friend ReadOnly Property UpdateList As List(Of String)
+        Get
+            Return PorHilo.Value.UpdateList
+        End Get
+    End Property
 
     Private ReadOnly Manager As DBManager
 
@@ -97,16 +163,7 @@ Public Class QueryBuilder
 
     Public Function GetQueryString() As String
         Dim sql As String = Manager.SQLDialect.BuildStatement(Me)
-        DeleteActive = False
-        SelectDistinct = False
-        SelectList.Clear()
-        FromList.Clear()
-        JoinList.Clear()
-        WhereList.Clear()
-        GroupByList.Clear()
-        OrderByList.Clear()
-        InsertList.Clear()
-        UpdateList.Clear()
+        PorHilo.Value = New Partes()
         Return sql
     End Function
 

@@ -67,4 +67,19 @@ Public Class SqlTextTests
         Assert.Equal("SELECT  * ", Ora.Query.GetQueryString())
     End Sub
 
+    <Fact>
+    Public Sub EachThreadBuildsItsOwnStatement()
+        Dim paso As New Barrier(2)
+        Dim construir = Function(tabla As String) As String
+                            Ora.Query.From(tabla)
+                            paso.SignalAndWait()
+                            Ora.Query.Select("id")
+                            paso.SignalAndWait()
+                            Return Ora.Query.GetQueryString()
+                        End Function
+        Dim otra = Tasks.Task.Run(Function() construir("b"))
+        Assert.Equal("SELECT id FROM a", construir("a"))
+        Assert.Equal("SELECT id FROM b", otra.Result)
+    End Sub
+
 End Class
