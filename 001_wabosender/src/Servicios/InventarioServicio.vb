@@ -253,6 +253,12 @@ Namespace Servicios
                                         End If
                                         strActualItem = rowInvDetail("item_id").ToString()
                                     Next
+                                    If invTsk.Tables.Contains("t_invtask_series_x_item") Then
+                                        For Each rowSerie As DataRow In invTsk.Tables("t_invtask_series_x_item").Select(" doc_entry = " & invListDocEntryHh)
+                                            sql = GetTInvTaskSerieXRowSql(sb, invListDocEntry, rowSerie)
+                                            Manager.ExecuteNonQuery(sql, tran)
+                                        Next
+                                    End If
                                 Catch ex As Exception
                                     Throw
                                 End Try

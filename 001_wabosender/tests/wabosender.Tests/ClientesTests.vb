@@ -57,13 +57,14 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub InventariosConsignacionYPop()
-        Borrar("system_company_id = 'E7I'", "t_inventory_list", "t_inventory_list_detail", "t_inventory_promotional", "t_inventory_promotional_detail", "t_customer_consignment", "t_customer_consignment_row", "t_customer_pop")
+        Borrar("system_company_id = 'E7I'", "t_inventory_list", "t_inventory_list_detail", "t_invtask_serie_x_row", "t_inventory_promotional", "t_inventory_promotional_detail", "t_customer_consignment", "t_customer_consignment_row", "t_customer_pop")
         Sql("insert into t_customer_pop (system_company_id, customer_id, item_id, warehouse_id, status, on_hand) select 'E7I', 'C7P1', 'P1', 'B01', 'NEW', 1 from dual union all select 'E7I', 'C7P1', 'P2', 'B01', 'NEW', 1 from dual union all select 'E7I', 'C7P2', 'P1', 'B01', 'NEW', 9 from dual")
         Dim ds As DataSet = NuevoPaquete("R7I", "inventory_task")
         Tabla(ds, "t_inventory_list", "doc_entry:n, system_company_id, doc_num:n, user_name, location_id, doc_type, canceled, printed, date_:d, user_id, serie_id, serie_type, update_date:d, cancel_date:d, warehouse_id, route_id, sync, type_document, times_printed:n",
               {1, "E7I", 7001}, {2, "E7I", 7002})
         Tabla(ds, "t_inventory_list_detail", "doc_entry:n, system_company_id, item_id, state, item_desc, id_family, dsc_family, id_flavor, dsc_flavor, id_brand, dsc_brand, qty_product:n, stock_um",
               {1, "E7I", "I1"}, {1, "E7I", "I1"}, {1, "E7I", "I2"}, {2, "E7I", "I1"})
+        Tabla(ds, "t_invtask_series_x_item", "doc_entry:n, system_company_id, line_num:n, serie_num, item_id", {1, "E7I", 0, "S-1", "I1"}, {2, "E7I", 0, "S-2", "I1"})
         Tabla(ds, "t_inventory_promotional", "doc_entry:n, system_company_id, route_id, customer_id, canceled, printed, date_:d, user_id, user_name, update_date:d, canceled_date:d, warehouse_id, location_id", {1, "E7I"})
         Tabla(ds, "t_inventory_promotional_detail", "doc_entry:n, system_company_id, item_id, item_dsc, id_family, dsc_family, id_flavor, dsc_flavor, id_brand, dsc_brand, qty:n", {1, "E7I", "P1"}, {1, "E7I", "P2"})
         Tabla(ds, "t_customer_consignment", "doc_entry:n, system_company_id, doc_num:n, canceled, printed, doc_date:d, doc_due_date:d, card_code, card_name, address, doc_total:n, series, serie_type, ref1, ref2, slp_code, vat_sum:n, disc_sum:n, disc_sum_fc:n, create_date:d, nit, target_doc_num:n, target_series, esfa_status",
@@ -76,6 +77,8 @@ Public Class ClientesTests
 
         ' A repeated item of one list is written once; each header gets its own number for its lines.
         Assert.Equal("1 I1|1 I2|2 I1", Lista("select doc_entry_hh || ' ' || item_id from t_inventory_list l join t_inventory_list_detail d on d.doc_entry = l.doc_entry where l.system_company_id = 'E7I' order by doc_num, item_id"))
+        ' The series of a list's items follow its header.
+        Assert.Equal("1 S-1|2 S-2", Lista("select l.doc_entry_hh || ' ' || s.serie_num from t_inventory_list l join t_invtask_serie_x_row s on s.doc_entry = l.doc_entry where l.system_company_id = 'E7I' order by 1"))
         Assert.Equal("2", Lista("select count(*) from t_inventory_promotional_detail d join t_inventory_promotional p on p.doc_entry = d.doc_entry where p.system_company_id = 'E7I'"))
         Assert.Equal("2|1", Lista("select count(*) from t_customer_consignment_row r join t_customer_consignment c on c.doc_entry = r.doc_entry where c.system_company_id = 'E7I' group by doc_num order by doc_num"))
         ' POP: a new item comes with its description, DEL removes the customer's item.
