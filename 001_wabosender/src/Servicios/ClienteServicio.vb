@@ -477,6 +477,16 @@ Namespace Servicios
                         Throw New Exception(ex.Message)
                     End Try
                 End If
+                If customer.Tables.Contains("T_CUSTOMER_INV_UPDATES") Then
+                    For Each r As DataRow In customer.Tables("T_CUSTOMER_INV_UPDATES").Rows
+                        GenerarInsertDatosFact(r, routeId, systemCompanyId, intIdTransaction, userId)
+                    Next
+                End If
+                If customer.Tables.Contains("T_CUSTOMER_GEN_UPDATES") Then
+                    For Each r As DataRow In customer.Tables("T_CUSTOMER_GEN_UPDATES").Rows
+                        GenerarInsertDatosGen(r, routeId, systemCompanyId, saleEmployId, intIdTransaction)
+                    Next
+                End If
                 ' The tables loaded above are removed before the file is saved back. Address and
                 ' contact tables are not removed here, so they remain in the saved file.
                 RemoveDtFromDs(customer, "T_CUSTOMERS_X_T_ROUTE")

@@ -28,7 +28,7 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub ClientesNuevosYConocidos()
-        Borrar("route_id = 'R7C'", "t_new_customer", "t_display_adversiting", "t_address_x_customer", "t_contact_updates", "t_customers_x_t_route")
+        Borrar("route_id = 'R7C'", "t_new_customer", "t_display_adversiting", "t_address_x_customer", "t_contact_updates", "t_customers_x_t_route", "t_customer_inv_updates", "t_customer_gen_updates")
         Sql("delete from t_customer where customer_id = 'C7T1'", "insert into t_customer (system_company_id, customer_id, name) values ('E7', 'C7T1', 'Antes')",
             "insert into t_customers_x_t_route values ('C7T1', 'R7C', 'EMP1', 1, 1, 1, 'N', null)")
         Dim ds As DataSet = NuevoPaquete("R7C", "customers")
@@ -38,6 +38,8 @@ Public Class ClientesTests
         Tabla(ds, "t_customers_x_t_route", "customer_id, system_company_id, day_, week_, priority, deactivate, deactivate_comment", {"C7T1", "EMP1", "1", "1", "5", "Y", "cerrado"})
         Tabla(ds, "t_address_x_customer", "customer_id, name, level_id, system_company_id, address, zone, group_id, zip_code, latitude, longitude, slp_code", {"TMP1", "Casa", "1"})
         Tabla(ds, "T_CONTACT_UPDATES", "CONTACT_ID, CUSTOMER_ID, NAME, COMMENTS", {"K1", "TMP1", "Luis"})
+        Tabla(ds, "T_CUSTOMER_INV_UPDATES", "CUSTOMER_ID, UPDATE_DATE:d, NIT, TRADE_NAME, ADDRESS2", {"C7T1", #3/2/2024#, "123-4", "Tienda", "Zona 1"})
+        Tabla(ds, "T_CUSTOMER_GEN_UPDATES", "CUSTOMER_ID, UPDATE_DATE:d, TELEPHONE, ADDRESS", {"C7T1", #3/2/2024#, "5554", "Calle 2"})
         Ajuste("ActualizarClientes", "Y")
         Try
             Enviar(ds)
@@ -53,6 +55,9 @@ Public Class ClientesTests
         Assert.Equal("Pedro 5553", Lista("select name || ' ' || phones from t_customer where customer_id = 'C7T1'"))
         Assert.Equal("5 Y", Lista("select priority || ' ' || deactivate from t_customers_x_t_route where route_id = 'R7C'"))
         Assert.Equal("C7T1", Lista("select customer_id from t_display_adversiting where route_id = 'R7C'"))
+        ' Billing and general data updates are stored for the office, by route and seller.
+        Assert.Equal("123-4 Tienda VR7C", Lista("select nit || ' ' || trade_name || ' ' || slp_code from t_customer_inv_updates where route_id = 'R7C'"))
+        Assert.Equal("5554 Calle 2 VR7C", Lista("select telephone || ' ' || address || ' ' || slp_code from t_customer_gen_updates where route_id = 'R7C'"))
     End Sub
 
     <Fact>
