@@ -11,14 +11,15 @@ Namespace ProccessCheck
         End Function
 
         ''' <summary>
-        ''' The process name; under Mono, which names every other process it runs after itself, the
-        ''' assembly on the command line.
+        ''' The process name, which Mono at times gives as a path; under Mono, which names every other
+        ''' process it runs after itself, the assembly on the command line.
         ''' </summary>
         Private Shared Function Programa(ByVal p As Process) As String
             Try
-                If Not p.ProcessName.StartsWith("mono") Then Return p.ProcessName
+                Dim nombre As String = IO.Path.GetFileName(p.ProcessName)
+                If Not nombre.StartsWith("mono") Then Return nombre
                 Dim exe As String = IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(ChrW(0)).FirstOrDefault(Function(a) a.EndsWith(".exe"))
-                Return If(exe Is Nothing, p.ProcessName, IO.Path.GetFileNameWithoutExtension(exe))
+                Return If(exe Is Nothing, nombre, IO.Path.GetFileNameWithoutExtension(exe))
             Catch ex As Exception
                 Return String.Empty
             End Try

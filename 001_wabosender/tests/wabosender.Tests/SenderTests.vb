@@ -2,15 +2,15 @@ Public Class SenderTests
 
     <Fact>
     Public Sub AnotherProcessOfTheSameNameCountsAsRunning()
+        ' Two processes of a name of their own: copies of sleep.
         Dim copia As String = IO.Path.Combine(IO.Path.GetTempPath(), "esfa" & Guid.NewGuid().ToString("N").Substring(0, 8))
         File.Copy("/bin/sleep", copia)
-        Shell("chmod +x " & copia, AppWinStyle.Hide, True)
-        ' Started, and past the exec that gives the process its name.
         Dim iniciar = Function() As Process
-                          Dim p As Process = Process.Start(copia, "5")
-                          Do Until p.ProcessName = IO.Path.GetFileName(copia)
+                          Dim p As Process = Process.Start(copia, "30")
+                          ' Until the exec that gives the process its name.
+                          Dim fin As Date = Now.AddSeconds(10)
+                          Do Until IO.Path.GetFileName(Process.GetProcessById(p.Id).ProcessName) = IO.Path.GetFileName(copia) OrElse Now > fin
                               Threading.Thread.Sleep(20)
-                              p.Refresh()
                           Loop
                           Return p
                       End Function
