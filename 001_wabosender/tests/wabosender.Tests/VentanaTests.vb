@@ -29,6 +29,9 @@ Public Class Ventana
         UiResend.PerformClick()
     End Sub
 
+    ' The lists as the window fills them, before its watchers and timer start the processing.
+    Public ListasAlAbrir As String()
+
     Public Function Listas() As String()
         Return {UiOutstanding, UiInProcess, UiErrors}.Select(Function(l) String.Join(",", l.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).OrderBy(Function(t) t))).ToArray()
     End Function
@@ -42,6 +45,7 @@ Public Class Ventana
         Next
         antes(inbox)
         Dim v As New Ventana()
+        v.ListasAlAbrir = v.Listas()
         v.Show()
         Application.DoEvents()
         Return v
@@ -72,7 +76,7 @@ Public Class VentanaTests
             Dim b As String = v.Bandeja
             Assert.Contains("Observando el Directorio: " & b, v.Informacion)
             Assert.Contains("Conectado a: Server=127.0.0.1 Database=esfa", v.Informacion)
-            Assert.Equal({"ilegible,respaldo,sin_presets,sin_ruta", "", ""}, v.Listas())
+            Assert.Equal({"ilegible,respaldo,sin_presets,sin_ruta", "", ""}, v.ListasAlAbrir)
 
             Assert.True(v.Esperar(Function() File.Exists(b & "errors/ilegible.zip"), 120), v.Registro)
             Assert.True(File.Exists(b & "processed/sin_ruta.zip"))
