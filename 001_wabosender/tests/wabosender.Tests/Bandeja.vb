@@ -18,11 +18,12 @@ Public Module Bandeja
 
     ' Under Mono the first web service client hooks System.Web's configuration system in place of
     ' the test assembly's own, whose appSettings the program reads: the hook is taken here, once.
+    Private ReadOnly SistemaDeConfiguracion As Reflection.FieldInfo = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+
     Sub New()
-        Dim campo As Reflection.FieldInfo = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
-        Dim propio As Object = campo.GetValue(Nothing)
+        Dim propio As Object = SistemaDeConfiguracion.GetValue(Nothing)
         Dim cliente As New ws_esfa_mobile.ws_esfa_mobile3_8()
-        campo.SetValue(Nothing, propio)
+        SistemaDeConfiguracion.SetValue(Nothing, propio)
         Db = New Cytenor.Application.eSFA.Data.DBManager()
         If Reflection.Assembly.GetEntryAssembly() Is Nothing Then AppDomain.CurrentDomain.ExecuteAssembly(GetType(Bandeja).Assembly.Location)
     End Sub
@@ -111,7 +112,7 @@ Public Module Bandeja
         config.AppSettings.Settings(clave).Value = valor
         config.Save(ConfigurationSaveMode.Modified)
         ' Mono's RefreshSection leaves the loaded file in place: dropping it makes the next read load it anew.
-        Dim sistema As Object = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+        Dim sistema As Object = SistemaDeConfiguracion.GetValue(Nothing)
         sistema.GetType().GetField("cfg", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(sistema, Nothing)
     End Sub
 
