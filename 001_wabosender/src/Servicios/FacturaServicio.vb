@@ -1480,6 +1480,10 @@ Namespace Servicios
                                                   End If
                                              End Try
                                         Else
+                                             ' An invoice that already exists gets no lines, serial,
+                                             ' lot, EPIN, condition-group or measurement rows again.
+                                             ' Its FEL rows still go through the FEL pass.
+                                             document.SaltarLineas = True
                                              ' The FEL setting counts as on only when it is
                                              ' exactly "Y", case included. When it is missing or
                                              ' empty it is off, and an existing invoice then gets
@@ -1487,11 +1491,6 @@ Namespace Servicios
                                              Dim SOFT_FEL As Boolean = If(Not String.IsNullOrEmpty(System.Configuration.ConfigurationManager.AppSettings("FEL")), System.Configuration.ConfigurationManager.AppSettings("FEL").Equals("Y"), False)
                                              If SOFT_FEL Then
                                                   Try
-                                                       ' SaltarLineas only stops the t_invoice_row loop
-                                                       ' from inserting lines again for an invoice that
-                                                       ' already exists. FEL, serial, lot and the other
-                                                       ' child rows still follow SeEjecutaSql alone.
-                                                       document.SaltarLineas = True
                                                        sql = GetTInvoiceUpdate(dr, intIdTransaccion)
                                                        If Not String.IsNullOrEmpty(sql) Then
                                                             Manager.ExecuteNonQuery(sql, intIdTransaccion)
@@ -1512,7 +1511,7 @@ Namespace Servicios
                                    ' As with credit notes, a line whose header is not in itemList
                                    ' leaves document as Nothing, and the next line throws. Lines
                                    ' are skipped for headers that SeEjecutaSql declined and for
-                                   ' existing invoices handled with FEL on.
+                                   ' invoices that already exist.
                                    document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
                                    If (document.SeEjecutaSql) AndAlso Not document.SaltarLineas Then
                                         Manager.ExecuteNonQuery(GetTInvoiceRowSql(sbDocEntries, dr, document.StrNewEntry), intIdTransaccion)
@@ -1549,7 +1548,7 @@ Namespace Servicios
                                    Try
                                         For Each drInvSerieXRow As DataRow In invoice.Tables("T_INV_SERIE_X_ROW").Rows
                                              document = DirectCast(itemList.Item(CStr(drInvSerieXRow("doc_entry"))), DTO.Document)
-                                             If document.SeEjecutaSql Then
+                                             If document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                                   With Manager.Query
                                                        .Insert("doc_entry", document.StrNewEntry)
                                                        .Insert("system_company_id", drInvSerieXRow("system_company_id").ToString)
@@ -1571,7 +1570,7 @@ Namespace Servicios
                                    Try
                                         For Each drInvLotsXRow As DataRow In invoice.Tables("T_INV_LOTS_X_ROW").Rows
                                              document = DirectCast(itemList.Item(CStr(drInvLotsXRow("doc_entry"))), DTO.Document)
-                                             If document.SeEjecutaSql Then
+                                             If document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                                   With Manager.Query
                                                        .Insert("doc_entry", document.StrNewEntry)
                                                        .Insert("system_company_id", drInvLotsXRow("system_company_id").ToString)
@@ -1608,7 +1607,7 @@ Namespace Servicios
                                    Try
                                         For Each drEpinTr As DataRow In invoice.Tables("T_EPIN_TRANSACTION").Rows
                                              document = DirectCast(itemList.Item(CStr(drEpinTr("doc_entry"))), DTO.Document)
-                                             If document.SeEjecutaSql Then
+                                             If document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                                   With Manager.Query
                                                        .Insert("DOC_ENTRY", document.StrNewEntry)
                                                        .Insert("SYSTEM_COMPANY_ID", drEpinTr("SYSTEM_COMPANY_ID").ToString)
@@ -1636,13 +1635,13 @@ Namespace Servicios
                               End If
 
                               ' The condition-group rows go in under the new invoice entry, and
-                              ' only for documents that SeEjecutaSql accepted.
+                              ' only for new documents that SeEjecutaSql accepted.
                               active_table = "t_invoice_x_t_c_g"
                               If Not (invoice.Tables("t_invoice_row_x_t_condition_group")) Is Nothing Then
                                    Try
                                         For Each dr In invoice.Tables("t_invoice_row_x_t_condition_group").Rows
                                              document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
-                                             If (document.SeEjecutaSql) Then
+                                             If (document.SeEjecutaSql) AndAlso Not document.SaltarLineas Then
                                                   Manager.ExecuteNonQuery(GetTInvoiceXCondGroupSql(sbDocEntries, dr, document.StrNewEntry), intIdTransaccion)
                                              End If
                                         Next
@@ -1674,7 +1673,7 @@ Namespace Servicios
                                                     Where doc1.DocNum = docNum And
                                                             doc1.SerieId = series And
                                                             doc1.SysteCompanyId = contractComp).Select(Function(dc) dc).FirstOrDefault
-                                        If document IsNot Nothing AndAlso document.SeEjecutaSql Then
+                                        If document IsNot Nothing AndAlso document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                              GenerarInsertHistoricoProp(dr, intIdTransaccion)
                                         End If
                                    Next

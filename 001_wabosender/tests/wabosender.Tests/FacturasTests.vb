@@ -73,7 +73,12 @@ Public Class FacturasTests
 
     <Fact>
     Public Sub ValidarFacturasWritesOnlyWhatIsMissingAndReportsTheList()
-        Correr(Facturas("R5B", "invoices", Doc(1, 5201)), "f5b.zip")
+        Dim enviada As DataSet = Facturas("R5B", "invoices", Doc(1, 5201))
+        Tabla(enviada, "T_INV_LOTS_X_ROW", "doc_entry:n, line_num:n, quantity:n, system_company_id, lot_number, item_id", {1, 0, 2.5D, "E5", "L1"})
+        Tabla(enviada, "t_invoice_row_x_t_condition_group", "doc_entry:n, line_num:n, system_company_id, promo_id, condition_group_id, prcnt_appl, amount, qty, item_code, family_id, brand_id, flavor_id, id, cond_qty, cond_amount", {1, 0, "E5", "P5"})
+        ' Sent twice: the second send finds the invoice and writes nothing under it again.
+        Correr(enviada, "f5b.zip")
+        Correr(enviada, "f5b2.zip")
         For Each nombre In {"f5c.zip", "f5d.zip"}
             Dim ds As DataSet = Facturas("R5B", "validar_facturas", Doc(1, 5201), Doc(2, 5202))
             Tabla(ds, "t_condo_historical_measurement", "SYSTEM_COMPANY_ID, CONSUMPTION:n, YEAR:n, MONTH:n, LECTURE_DATE:d, CONDO_ID, METER_ID, INITIAL_MEASUREMENT, FINAL_MEASUREMENT, STATE_ID", {"E5", 30D, 2024, 5, Fecha, "C5", "M1"})
@@ -82,7 +87,8 @@ Public Class FacturasTests
             Correr(ds, nombre)
         Next
 
-        Assert.Equal("5201 5202 2 1", Valor("select doc_num from t_invoice where system_company_id = 'E5' order by doc_num") & " " & Valor("select count(*) from t_invoice_row where system_company_id = 'E5'") & " " & Valor("select count(*) from t_esfa_condo_hist_mst where system_company_id = 'E5'"))
+        Assert.Equal("5201 5202 2 1 1|1", Valor("select doc_num from t_invoice where system_company_id = 'E5' order by doc_num") & " " & Valor("select count(*) from t_invoice_row where system_company_id = 'E5'") & " " & Valor("select count(*) from t_esfa_condo_hist_mst where system_company_id = 'E5'") &
+                     " " & Valor("select (select count(*) from t_inv_lots_x_row where system_company_id = 'E5'), (select count(*) from t_invoice_x_cond_group where system_company_id = 'E5') from dual"))
         ' The missing documents are reported once; the sent ones on each run that sends some.
         Assert.Equal("T_CREDIT_NOTE|-|NO SE ENCONTRARON LOS DOCUMENTOS:  5210 DE LA SERIE N5 T_INVOICE|-|NO SE ENCONTRARON LOS DOCUMENTOS:  5200 DE LA SERIE A5 T_INVOICE|A|SE ENVIARON LOS DOCUMENTOS:  5202 DE LA SERIE A5",
                      Valor("select table_id, status, message from t_validate_docs_result where route_id = 'R5B' order by doc_entry"))
