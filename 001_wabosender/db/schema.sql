@@ -33,17 +33,35 @@ create table t_validate_docs_result (
 );
 
 DELIMITER //
--- Keeps the first of the bank deposits that repeat a company's receipt for one account.
+-- Keeps the first of the bank deposits that repeat a company's receipt for one account; the
+-- removed deposits' rows go with them.
 create or replace procedure duplicate_bank_deposit as
 begin
+  delete from t_bank_deposit_row
+   where doc_entry in (select doc_entry from t_bank_deposit
+                        where doc_entry not in (select min(doc_entry) from t_bank_deposit
+                                                 group by system_company_id, bank_id, account_num, receipt_num));
   delete from t_bank_deposit
    where doc_entry not in (select * from (select min(doc_entry) from t_bank_deposit
                                            group by system_company_id, bank_id, account_num, receipt_num) k);
 end;
 //
--- Keeps the first of the payments that repeat a company's document number in one series.
+-- Keeps the first of the payments that repeat a company's document number in one series; the
+-- removed payments' checks, invoices, credits, deposits, supplies and reconciliations go with them.
 create or replace procedure duplicate_payment as
 begin
+  delete from t_payment_checks where doc_entry in (select doc_entry from t_payment where doc_entry not in
+                        (select min(doc_entry) from t_payment group by system_company_id, serie_type, series, doc_num));
+  delete from t_payment_invoices where doc_entry in (select doc_entry from t_payment where doc_entry not in
+                        (select min(doc_entry) from t_payment group by system_company_id, serie_type, series, doc_num));
+  delete from t_payment_credits where doc_entry in (select doc_entry from t_payment where doc_entry not in
+                        (select min(doc_entry) from t_payment group by system_company_id, serie_type, series, doc_num));
+  delete from t_payment_x_deposit where doc_entry in (select doc_entry from t_payment where doc_entry not in
+                        (select min(doc_entry) from t_payment group by system_company_id, serie_type, series, doc_num));
+  delete from t_payment_x_supply where doc_entry in (select doc_entry from t_payment where doc_entry not in
+                        (select min(doc_entry) from t_payment group by system_company_id, serie_type, series, doc_num));
+  delete from t_internal_reconciliation where doc_entry in (select doc_entry from t_payment where doc_entry not in
+                        (select min(doc_entry) from t_payment group by system_company_id, serie_type, series, doc_num));
   delete from t_payment
    where doc_entry not in (select * from (select min(doc_entry) from t_payment
                                            group by system_company_id, serie_type, series, doc_num) k);

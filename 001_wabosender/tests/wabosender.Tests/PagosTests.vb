@@ -147,9 +147,16 @@ Public Class PagosTests
     <Fact>
     Public Sub APassWithEliminarDupKeepsTheFirstOfRepeatedPaymentsAndDeposits()
         Ejecutar("delete from t_payment where route_id = 'R609'", "delete from t_bank_deposit where route_id = 'R609'")
+        Const Hijas As String = "select doc_entry from t_payment_checks union all select doc_entry from t_payment_invoices union all select doc_entry from t_payment_credits union all " &
+            "select doc_entry from t_payment_x_deposit union all select doc_entry from t_payment_x_supply union all select doc_entry from t_internal_reconciliation"
         For Each n In {6091, 6091, 6092}
-            Insertar("t_payment", "doc_entry", CLng(Db.GetSequenceValue("s_payment")), "route_id", "R609", "system_company_id", "EMP1", "serie_type", "RC", "series", "P69", "doc_num", n)
-            Insertar("t_bank_deposit", "doc_entry", CLng(Db.GetSequenceValue("s_bank_deposit")), "route_id", "R609", "system_company_id", "EMP1", "bank_id", "BI", "account_num", "AC1", "receipt_num", "RC" & n)
+            Dim pago As Long = CLng(Db.GetSequenceValue("s_payment")), deposito As Long = CLng(Db.GetSequenceValue("s_bank_deposit"))
+            Insertar("t_payment", "doc_entry", pago, "route_id", "R609", "system_company_id", "EMP1", "serie_type", "RC", "series", "P69", "doc_num", n)
+            Insertar("t_bank_deposit", "doc_entry", deposito, "route_id", "R609", "system_company_id", "EMP1", "bank_id", "BI", "account_num", "AC1", "receipt_num", "RC" & n)
+            For Each hija In {"t_payment_checks", "t_payment_invoices", "t_payment_credits", "t_payment_x_deposit", "t_payment_x_supply", "t_internal_reconciliation"}
+                Insertar(hija, "doc_entry", pago)
+            Next
+            Insertar("t_bank_deposit_row", "doc_entry", deposito)
         Next
         Dim pagos As String() = Valores("select doc_entry from t_payment where route_id = 'R609' order by 1").Split("|"c)
         Dim depositos As String() = Valores("select doc_entry from t_bank_deposit where route_id = 'R609' order by 1").Split("|"c)
@@ -163,6 +170,9 @@ Public Class PagosTests
         Assert.Equal({"Integridad SP Check"}, mensajes)
         Assert.Equal(pagos(0) & "|" & pagos(2), Valores("select doc_entry from t_payment where route_id = 'R609' order by 1"))
         Assert.Equal(depositos(0) & "|" & depositos(2), Valores("select doc_entry from t_bank_deposit where route_id = 'R609' order by 1"))
+        ' The removed ones' rows go with them.
+        Assert.Equal(pagos(0) & " 6|" & pagos(2) & " 6", Valores("select doc_entry, count(*) from (" & Hijas & ") x where doc_entry in (" & String.Join(",", pagos) & ") group by doc_entry order by 1"))
+        Assert.Equal(depositos(0) & " 1|" & depositos(2) & " 1", Valores("select doc_entry, count(*) from t_bank_deposit_row where doc_entry in (" & String.Join(",", depositos) & ") group by doc_entry order by 1"))
     End Sub
 
 End Class
