@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Collects the parts of one statement. GetQueryString hands them to the dialect and leaves the
-''' builder empty for the next statement.
+''' builder empty for the next statement, whether or not it could be built.
 ''' </summary>
 Public Class QueryBuilder
 
@@ -162,9 +162,11 @@ Public Class QueryBuilder
     End Sub
 
     Public Function GetQueryString() As String
-        Dim sql As String = Manager.SQLDialect.BuildStatement(Me)
-        PorHilo.Value = New Partes()
-        Return sql
+        Try
+            Return Manager.SQLDialect.BuildStatement(Me)
+        Finally
+            PorHilo.Value = New Partes()
+        End Try
     End Function
 
     Private Function FormatValue(ByVal value As Object) As String

@@ -65,6 +65,11 @@ Public Class SqlTextTests
         Assert.Equal("UPDATE t SET a =  TO_DATE('02/01/2026 00:00:00','DD-MM-YYYY HH24:MI:SS') , b = 3 WHERE  (c LIKE '%z''') ",
                      Ora.Query.GetQueryString())
         Assert.Equal("SELECT  * ", Ora.Query.GetQueryString())
+        ' A statement that can't be built leaves nothing behind for the next one.
+        Ora.Query.Update("name", "stale")
+        Assert.ThrowsAny(Of Exception)(Function() Ora.Query.GetQueryString())
+        Ora.Query.From("t")
+        Assert.Equal("SELECT  *  FROM t", Ora.Query.GetQueryString())
     End Sub
 
     <Fact>
