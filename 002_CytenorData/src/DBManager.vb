@@ -518,6 +518,7 @@ Public MustInherit Class DBManager
         Dim AdapterObject As IDbDataAdapter = Nothing
         Dim CommandBuilder As Common.DbCommandBuilder = Nothing
         Dim ConnectionObject As IDbConnection = Nothing
+        Dim i_tot As Integer
 
         Try
 
@@ -531,6 +532,7 @@ Public MustInherit Class DBManager
             End If
 
             AdapterObject = Factory.GetDataAdapter(selectQuery, ConnectionObject)
+            AdapterObject.SelectCommand.Transaction = Me.Transaction.DarTransaccion(intIdTransaccion)
             CommandBuilder = Factory.GetCommandBuilder(AdapterObject)
 
             AdapterObject.DeleteCommand = CommandBuilder.GetDeleteCommand
@@ -544,9 +546,10 @@ Public MustInherit Class DBManager
             ds.Tables.Add(dt)
             Dim str_tblname As String = dt.TableName
             dt.TableName = "Table"
-            Dim i_tot As Integer = AdapterObject.Update(ds)
+            i_tot = AdapterObject.Update(ds)
 
             dt.TableName = str_tblname
+            ds.Tables.Remove(dt)
 
         Catch ex As Exception
             Err.Raise(Err.Number, "Update", ex.Message)
@@ -560,7 +563,7 @@ Public MustInherit Class DBManager
 
         End Try
 
-        Return 0
+        Return i_tot
 
     End Function
 

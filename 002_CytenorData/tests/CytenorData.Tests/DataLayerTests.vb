@@ -74,12 +74,14 @@ Public Class DataLayerTests
         Assert.Equal(0, dt.Rows.Count)
         Assert.Equal({"id", "name", "amount", "created"}, dt.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName.ToLower()).ToArray())
         dt.Rows.Add(5, "cinco", 5D, DBNull.Value)
-        Db.Update("select * from t_test_item", dt)
+        Dim t As Integer = Db.Transaction.Begin()
+        Assert.Equal(1, Db.Update("select * from t_test_item", dt, t))
+        ' The same table a second time writes only its new row.
+        dt.Rows.Add(6, "seis", 6D, DBNull.Value)
+        Assert.Equal(1, Db.Update("select * from t_test_item", dt, t))
+        Db.Transaction.Commit(t)
 
-        Db.Query.From("t_test_item")
-        Db.Query.Select("name")
-        Db.Query.Where("id", RelOps.Equals, "5")
-        Assert.Equal("cinco", Db.GetString())
+        Assert.Equal({"cinco", "seis"}, Db.GetDatatableOf("select name from t_test_item order by id").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
     <Fact>
