@@ -1,5 +1,6 @@
 #!/bin/bash
-# Stand-in for the Oracle server: a private MariaDB server with sql_mode=ORACLE, reached through
+# Stand-in for the Oracle server: a private MariaDB server with sql_mode=ORACLE (and, as in Oracle,
+# no backslash escapes in string literals), reached through
 # unixODBC (driver "MariaDB Unicode"). Starts it if it is not running, then (re)loads database esfa:
 # oracle_shim.sql, then ../../001_wabosender/db/schema.sql and the other *.sql there in name order,
 # when the database is new.
@@ -24,7 +25,7 @@ if ! up; then
     fi
     setsid mariadbd --no-defaults --user=root --datadir="$dir/data" --socket="$sock" \
         --pid-file="$dir/mariadbd.pid" --log-error="$dir/error.log" --bind-address=127.0.0.1 \
-        --port="$port" --skip-name-resolve --sql-mode=ORACLE,STRICT_TRANS_TABLES --lower-case-table-names=1 \
+        --port="$port" --skip-name-resolve --sql-mode=ORACLE,STRICT_TRANS_TABLES,NO_BACKSLASH_ESCAPES --lower-case-table-names=1 \
         --character-set-server=utf8mb4 --collation-server=utf8mb4_general_ci </dev/null >/dev/null 2>&1 &
     pid=$!
     for i in $(seq 60); do

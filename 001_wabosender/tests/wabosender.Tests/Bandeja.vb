@@ -25,6 +25,8 @@ Public Module Bandeja
         Dim cliente As New ws_esfa_mobile.ws_esfa_mobile3_8()
         SistemaDeConfiguracion.SetValue(Nothing, propio)
         Db = New Cytenor.Application.eSFA.Data.DBManager()
+        ' The mail pickup folder of App.config, which start.sh makes for the program.
+        Directory.CreateDirectory("/tmp/esfa-mail")
         If Reflection.Assembly.GetEntryAssembly() Is Nothing Then AppDomain.CurrentDomain.ExecuteAssembly(GetType(Bandeja).Assembly.Location)
     End Sub
 

@@ -27,7 +27,6 @@ Public Class SenderTests
 
     <Fact>
     Public Sub RegistrarErrorStoresTheFailureAndMailsIt()
-        Directory.CreateDirectory("/tmp/esfa-mail")
         Dim antes As Integer = Directory.GetFiles("/tmp/esfa-mail").Length
         Util.Helper.RouteId = "R9"
         Util.Helper.RegistrarError("al enviar", "Metodo", New InvalidOperationException("fallo 'x'"), Db)
@@ -45,9 +44,10 @@ Public Class SenderTests
 
     <Fact>
     Public Sub LogErrorsAreStoredWithoutQuotes()
-        Dim texto As String = "error de 'prueba' " & Guid.NewGuid().ToString()
-        Call New ErrorService(Db).AddNewError(texto)
-        Assert.Equal(1, Filas("select id from t_proc_error where description = '" & texto.Replace("'", "") & "'").Rows.Count)
+        Dim clave As String = Guid.NewGuid().ToString()
+        ' Paths are joined with \, which Oracle keeps as it is.
+        Call New ErrorService(Db).AddNewError("error de 'prueba' " & clave & " C:\new\tab\")
+        Assert.Equal("error de prueba " & clave & " C:\new\tab\", Filas("select description from t_proc_error where description like '%" & clave & "%'").Rows(0)(0))
     End Sub
 
 End Class
