@@ -119,7 +119,7 @@ Public MustInherit Class DBManager
                 Catch ex As Exception
                     conn.Close()
                     conn.Dispose()
-                    Return GetSequenceValue(sequenceName)
+                    Throw
                 End Try
 
                 Try
@@ -153,12 +153,23 @@ Public MustInherit Class DBManager
                 strQry.Append(SequenceTableName)
                 strQry.Append(" SET value = value+1  WHERE name = '")
                 strQry.Append(Replace(sequenceName, "'", "''"))
-                strQry.Append("'")
+                strQry.Append("' AND value = @value")
 
-                ExecuteWithoutTransaction(strQry.ToString(), conn)
-
-                conn.Close()
-                conn.Dispose()
+                ' The update takes the value only if no other process took it since the read.
+                Dim tomado As Boolean
+                Try
+                    Using cmd As IDbCommand = Factory.GetCommand(strQry.ToString(), conn)
+                        Dim valor As IDbDataParameter = cmd.CreateParameter()
+                        valor.ParameterName = "@value"
+                        valor.Value = newvalue - 1
+                        cmd.Parameters.Add(valor)
+                        tomado = cmd.ExecuteNonQuery() = 1
+                    End Using
+                Finally
+                    conn.Close()
+                    conn.Dispose()
+                End Try
+                If Not tomado Then Return GetSequenceValue(sequenceName)
 
                 Return newvalue.ToString
 
@@ -189,8 +200,6 @@ Public MustInherit Class DBManager
                     dtr.Close()
                     dtr.Dispose()
 
-                Catch ex As Exception
-                    sequenceNo = ""
                 Finally
                     icm.Connection.Close()
                 End Try
@@ -370,10 +379,14 @@ Public MustInherit Class DBManager
             Err.Raise(Err.Number, "GetDataTable", ex.Message)
         Finally
 
-            If Me(intIdTransaccion) Is Nothing Then
-                connection.Dispose()
+            ' With commands asked for, the adapter goes back to the caller with its connection,
+            ' to write the data set's changes.
+            If Not blnCrearComandos Then
+                If Me(intIdTransaccion) Is Nothing Then
+                    connection.Dispose()
+                End If
+                adap = Nothing
             End If
-            adap = Nothing
 
         End Try
 
@@ -501,11 +514,11 @@ Public MustInherit Class DBManager
             Err.Raise(Err.Number, "ExecuteSQLString", ex.Message)
         Finally
 
-            If Me(intIdTransaccion) Is Nothing Then
+            If Me(intIdTransaccion) Is Nothing AndAlso ConnectionObject IsNot Nothing Then
                 ConnectionObject.Close()
                 ConnectionObject.Dispose()
             End If
-            CommandObject.Dispose()
+            If CommandObject IsNot Nothing Then CommandObject.Dispose()
 
         End Try
 
@@ -576,10 +589,16 @@ Public MustInherit Class DBManager
         Dim cmd As IDbCommand = Factory.GetCommand()
         cmd.Connection = Me._Factory.GetConnection()
         cmd.Connection.Open()
-        cmd.CommandText = "Select * from " & str_table_name & " where 1=2 "
-        Dim dtr As IDataReader = cmd.ExecuteReader()
-        Dim dt As DataTable = dtr.GetSchemaTable()
-        cmd.Connection.Close()
+        Dim dt As DataTable
+        Try
+            cmd.CommandText = "Select * from " & str_table_name & " where 1=2 "
+            Using dtr As IDataReader = cmd.ExecuteReader()
+                dt = dtr.GetSchemaTable()
+            End Using
+        Finally
+            cmd.Connection.Close()
+            cmd.Dispose()
+        End Try
 
         Dim dcnew As New DataColumn("PrimaryKey", Type.GetType("System.String"))
         dcnew.AllowDBNull = False
@@ -697,7 +716,7 @@ Public MustInherit Class DBManager
 
                                     Dim strFecha As String = date_cell_text(wsRow.Cells(i).Data.Text)
                                     strqry = strqry & strCadena & Formatter.FormatDate(dr("ColumnName").ToString()) & "=" & Formatter.FormatDate(strFecha)
-                                    strQueries(j) += strCadena & dr("ColumnName").ToString() & " = '#" & strFecha & "#'"
+                                    strQueries(j) += strCadena & dr("ColumnName").ToString() & " = '" & strFecha & "'"
 
                                 Case Else
 

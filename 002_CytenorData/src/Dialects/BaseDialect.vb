@@ -292,9 +292,9 @@ Namespace Dialects
                             whereSQL += "( "
                         Case QueryBuilder.WhereNodeTypes.Text
 
-                            'IF PREVIOUS WAS A TEXT, MUST PUT A LOGICAL OPERATOR BEFORE
+                            'IF PREVIOUS WAS A TEXT OR A CLOSED GROUP, MUST PUT A LOGICAL OPERATOR BEFORE
                             If (i - 1) >= 0 Then
-                                If myList(i - 1).Type = QueryBuilder.WhereNodeTypes.Text Then
+                                If myList(i - 1).Type = QueryBuilder.WhereNodeTypes.Text OrElse myList(i - 1).Type = QueryBuilder.WhereNodeTypes.Close Then
                                     whereSQL += " " & GetLogicalOperator(myList(i).LogOp) & " "
                                 End If
                             End If

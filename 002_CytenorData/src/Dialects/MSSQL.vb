@@ -76,7 +76,7 @@ Namespace Dialects
 
 
         Public Function FunctionDateToString(ByVal expression As String) As String Implements IDialect.FunctionDateToString
-            Return String.Format("CONVERT(datetime, {0}, {1}) ", expression, Me.DateDBFormat)
+            Return String.Format("CONVERT(varchar, {0}, {1}) ", expression, Me.DateDBFormat)
         End Function
 
         Public Function FunctionTrim(ByVal expression As String) As String Implements IDialect.FunctionTrim

@@ -133,7 +133,7 @@ Namespace Dialects
             qry = qry.Replace("#substr#", "SUBSTR")
             qry = qry.Replace("#||#", "||")
             qry = qry.Replace("#TRUNC_TO_DATE#", "TRUNC")
-            qry = qry.Replace("#TTD_FORMAT#", ",'DD-MM-YYY'")
+            qry = qry.Replace("#TTD_FORMAT#", ",'DD'")
             qry = qry.Replace("#trunc_to_date#", "TRUNC")
 
             'funcoes de data

@@ -66,6 +66,7 @@ Public Class DataLayerTests
     Public Sub OracleSequenceGivesSuccessiveValues()
         Dim first As Long = CLng(Db.GetSequenceValue("s_test_item"))
         Assert.Equal(first + 1, CLng(Db.GetSequenceValue("s_test_item")))
+        Assert.ThrowsAny(Of Exception)(Function() Db.GetSequenceValue("s_no_such_sequence"))
     End Sub
 
     <Fact>
@@ -82,6 +83,13 @@ Public Class DataLayerTests
         Db.Transaction.Commit(t)
 
         Assert.Equal({"cinco", "seis"}, Db.GetDatatableOf("select name from t_test_item order by id").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray())
+
+        ' A data set asked for with commands comes with the adapter that writes its changes.
+        Dim adapter As IDbDataAdapter = Nothing
+        Dim ds As DataSet = Db.GetDatasetOf("select id, name from t_test_item where id = 5", adapter)
+        ds.Tables(0).Rows(0)("name") = "CINCO"
+        Assert.Equal(1, adapter.Update(ds))
+        Assert.Equal("CINCO", Db.GetDatatableOf("select name from t_test_item where id = 5").Rows(0)(0))
     End Sub
 
     <Fact>

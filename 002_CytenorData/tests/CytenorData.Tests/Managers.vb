@@ -30,6 +30,10 @@ Public Class OracleManager
         Return GetDatatable(sql)
     End Function
 
+    Public Function GetDatasetOf(ByVal sql As String, ByRef adapter As IDbDataAdapter) As DataSet
+        Return GetDataset(sql, True, adapter, -1)
+    End Function
+
     ' Runs DDL and test set-up straight on the stand-in.
     Public Shared Sub Run(ParamArray sqls As String())
         Using conn As New OdbcConnection(Odbc)

@@ -19,17 +19,17 @@ Public Class SqlTextTests
         Assert.Equal("CAST(COUNT(a) as VARCHAR)", Expr(Ms, "a").AggCount().DateToString().expression)
         Assert.Equal("(MIN(a) + 2)", Expr(Ora, "a").AggMin().Add(2).expression)
         Assert.Equal("TO_CHAR(d, 'DD-MM-YYYY HH24:MI:SS') ", Expr(Ora, "d").DateToStringFormat().expression)
-        Assert.Equal("CONVERT(datetime, d, 103) ", Expr(Ms, "d").DateToStringFormat().expression)
+        Assert.Equal("CONVERT(varchar, d, 103) ", Expr(Ms, "d").DateToStringFormat().expression)
         Assert.Equal(" TO_DATE(d,'DD-MM-YYYY HH24:MI:SS') ", Expr(Ora, "d").ConvertToDate().expression)
         Assert.Equal("CASE (s)  WHEN 'A' THEN 1 ELSE 0 END ", Expr(Ora, "").Case("s", "'A'", "1", "0").expression)
     End Sub
 
     <Fact>
     Public Sub TransformReplacesTokens()
-        Const qry As String = "select #NVL#(a,0) #||# #TRIM#(b) from t where c #<># 1 and d = #SYSDATE# #FROM_DUAL#"
-        Assert.Equal("select NVL(a,0) || TRIM(b) from t where c != 1 and d = SYSDATE FROM DUAL",
+        Const qry As String = "select #NVL#(a,0) #||# #TRIM#(b) from t where c #<># 1 and d = #SYSDATE# and #TRUNC_TO_DATE#(e#TTD_FORMAT#) = f #FROM_DUAL#"
+        Assert.Equal("select NVL(a,0) || TRIM(b) from t where c != 1 and d = SYSDATE and TRUNC(e,'DD') = f FROM DUAL",
                      Ora.SQLDialect.Transform(qry))
-        Assert.Equal("select ISNULL(a,0) + dbo.trim(b) from t where c <> 1 and d = getdate() ",
+        Assert.Equal("select ISNULL(a,0) + dbo.trim(b) from t where c <> 1 and d = getdate() and dbo.TRUNCATE_DATE(e) = f ",
                      Ms.SQLDialect.Transform(qry))
     End Sub
 
@@ -58,6 +58,13 @@ Public Class SqlTextTests
         Ms.Query.Where("b", RelOps.In, "1,2")
         Ms.Query.Where("c", RelOps.NotIsNull, "")
         Assert.Equal("SELECT a AS 'x' FROM t WHERE  (b IN (1,2))  AND  (NOT c IS NULL ) ", Ms.Query.GetQueryString())
+        ' A condition after a closed group is joined to it.
+        Ms.Query.From("t")
+        Ms.Query.WhereList.Add(New QueryBuilder.WhereNode With {.Type = QueryBuilder.WhereNodeTypes.Open})
+        Ms.Query.Where("a", RelOps.Equals, "1")
+        Ms.Query.WhereList.Add(New QueryBuilder.WhereNode With {.Type = QueryBuilder.WhereNodeTypes.Close})
+        Ms.Query.Where("b", RelOps.Equals, "2")
+        Assert.Equal("SELECT  *  FROM t WHERE (  (a = '1') )  AND  (b = '2') ", Ms.Query.GetQueryString())
         Ora.Query.From("t")
         Ora.Query.Update("a", New Date(2026, 1, 2))
         Ora.Query.Update("b", 3)
