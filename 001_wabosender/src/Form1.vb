@@ -409,13 +409,14 @@ Public Class Form1
                   If File.Exists(Path & ErrorFolder & "\" & Item.SubItems(0).Text & ".zip") Then
                      ' Moving into pending raises the pending watcher, which refreshes the list
                      ' and starts processing. File.Move throws if the target exists, and any
-                     ' failure ends the loop with nothing logged.
+                     ' failure ends the loop and is logged.
                      File.Move(Path & ErrorFolder & "\" & Item.SubItems(0).Text & ".zip", Path & PendingFolder & "\" & Item.SubItems(0).Text & ".zip")
                   End If
                End If
             Next
          End With
-      Catch
+      Catch ex As Exception
+         UpdateText("Error al mover archivo " & ex.Message, True)
       End Try
    End Sub
 
@@ -425,7 +426,7 @@ Public Class Form1
 		' The log keeps the newest entry at the top; once the buffer passes 32767 characters, a
 		' span the length of the new entry is cut from the tail, so the oldest text is what goes.
 		If StrBuff.Length > 32767 Then
-			StrBuff.Remove(StrBuff.Length - msg.Length - 1, msg.Length)
+			StrBuff.Remove(StrBuff.Length - msg.Length, msg.Length)
 		End If
 		UiLog.Text = StrBuff.ToString
 		' Only entries flagged as errors are also stored through ObjErr, with the timestamp and

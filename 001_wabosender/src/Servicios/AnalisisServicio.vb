@@ -190,7 +190,7 @@ Namespace Servicios
             Next
 
           Catch
-
+            Throw
           End Try
 
         End If
@@ -213,7 +213,7 @@ Namespace Servicios
             Next
 
           Catch
-
+            Throw
           End Try
 
         End If
@@ -235,7 +235,7 @@ Namespace Servicios
             Next
 
           Catch
-
+            Throw
           End Try
 
         End If
@@ -263,6 +263,7 @@ Namespace Servicios
         End If
 
       Catch ex As Exception
+        Manager.Transaction.Rollback(intIdTransaccion)
         blnErrorInFile = True
         RaiseEvent OcurrioUnError(FileInfo.Name + " Error al sincronizar historico: " + ex.Message)
       End Try

@@ -198,14 +198,14 @@ Namespace Servicios
       Try
         If deposit.Tables("t_bank_deposit") IsNot Nothing _
           AndAlso deposit.Tables("t_bank_deposit").Rows.Count > 0 Then
-          Dim intIdTransaccionDT As Integer = -1, l As Long, docPk As String, docEntryHH As String
+          Dim l As Long, docPk As String, docEntryHH As String
 
           Try
 
             For Each row As DataRow In deposit.Tables("t_bank_deposit").Rows
               docPk = Me.Manager.GetSequenceValue("s_bank_deposit")
               docEntryHH = CStr(row.Item("doc_entry"))
-              l = Manager.ExecuteNonQuery(GetTDespositBankSlq(builder, row, routeId, docPk, docEntryHH), intIdTransaccionDT)
+              l = Manager.ExecuteNonQuery(GetTDespositBankSlq(builder, row, routeId, docPk, docEntryHH), intIdTransaccion)
               ' Detail rows are written only when the header insert affected exactly one row.
               If l = 1 Then
 
@@ -221,12 +221,13 @@ Namespace Servicios
                       Dim docEntryHh2 As String = CStr(row2.Item("doc_entry"))
                       If docEntryHH = docEntryHh2 Then
 
-                        Me.Manager.ExecuteNonQuery(GetTDespositBankRowSlq(builder, row2, docPk, docEntryHH), -1)
+                        Me.Manager.ExecuteNonQuery(GetTDespositBankRowSlq(builder, row2, docPk, docEntryHH), intIdTransaccion)
 
                       End If
                     Next
 
                   Catch
+                    Throw
                   End Try
                 End If
               End If
@@ -234,7 +235,7 @@ Namespace Servicios
             Next
 
           Catch
-
+            Throw
           End Try
         End If
 

@@ -234,11 +234,11 @@ Namespace Servicios
                                 Dim codigoLog = Manager.GetSequenceValue("s_log_hh")
                                 Manager.ExecuteNonQuery(GetSqlLogHhInsert(builder, row, codigoLog), intTransacion)
                             Catch ex As Exception
-
+                                Throw
                             End Try
                         Next
                     Catch
-
+                        Throw
                     End Try
                 End If
 

@@ -414,14 +414,15 @@ Namespace Servicios
                 ' Tables("name") returns Nothing for a missing table, which is why it is tested
                 ' before Rows is read.
                 If (Not customer.Tables("t_display_adversiting") Is Nothing) AndAlso (customer.Tables("t_display_adversiting").Rows.Count > 0) Then
-                    ' A failure in any display row ends this loop. Earlier rows stay in the
-                    ' transaction, and the method moves on to the next table.
+                    ' A failure in any display row rolls back the whole file through the outer
+                    ' handler.
                     Try
                         For Each row As DataRow In customer.Tables("t_display_adversiting").Rows
                             sql = Me.GetSqlSaleDisplayAdversitingInsert(sb, row)
                             Manager.ExecuteNonQuery(sql, intIdTransaction)
                         Next
                     Catch
+                        Throw
                     End Try
                 End If
 
@@ -444,24 +445,26 @@ Namespace Servicios
                 End If
 
                 If (Not customer.Tables("t_customers_x_t_route") Is Nothing) AndAlso (customer.Tables("t_customers_x_t_route").Rows.Count > 0) Then
-                    ' A failure in any route assignment row ends this loop. Rows already updated
-                    ' stay in the transaction.
+                    ' A failure in any route assignment row rolls back the whole file through the
+                    ' outer handler.
                     Try
                         For Each r As DataRow In customer.Tables("t_customers_x_t_route").Rows
                             Call GenerarQueryUpdateClientesXRuta(r, routeId, systemCompanyId, intIdTransaction)
                         Next
                     Catch
+                        Throw
                     End Try
                 End If
 
                 If customer.Tables.Contains("t_address_x_customer") AndAlso (customer.Tables("t_address_x_customer").Rows.Count > 0) Then
-                    ' A failure in any address row ends this loop. Rows already inserted stay in
-                    ' the transaction.
+                    ' A failure in any address row rolls back the whole file through the outer
+                    ' handler.
                     Try
                         For Each r As DataRow In customer.Tables("t_address_x_customer").Rows
                             Call GenerarInsertDireccionesPorCliente(r, routeId, intIdTransaction)
                         Next
                     Catch ex As Exception
+                        Throw
                     End Try
                 End If
 

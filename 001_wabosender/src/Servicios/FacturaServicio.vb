@@ -1561,7 +1561,7 @@ Namespace Servicios
                                              End If
                                         Next
                                    Catch
-
+                                        Throw
                                    End Try
                               End If
 
@@ -1584,7 +1584,7 @@ Namespace Servicios
                                              End If
                                         Next
                                    Catch
-
+                                        Throw
                                    End Try
                               End If
 
@@ -1630,7 +1630,7 @@ Namespace Servicios
                                              End If
                                         Next
                                    Catch
-
+                                        Throw
                                    End Try
                               End If
 
@@ -1646,7 +1646,7 @@ Namespace Servicios
                                              End If
                                         Next
                                    Catch
-
+                                        Throw
                                    End Try
                               End If
 
@@ -1743,7 +1743,7 @@ Namespace Servicios
 
                     RemoveDtFromDs(invoice, "t_invoice")
                     RemoveDtFromDs(invoice, "t_invoice_row")
-                    RemoveDtFromDs(invoice, "t_invoice_x_t_c_g")
+                    RemoveDtFromDs(invoice, "t_invoice_row_x_t_condition_group")
 
                     ' t_presets must exist, or this line throws and the file rolls back. Only the
                     ' first row whose set_name is 'invoices' is deleted, before the DataSet is

@@ -151,6 +151,7 @@ Public Class GastoServicio
                         Next drd
                     Next dtr
                 Catch
+                    Throw
                 End Try
             End If
             RemoveDtFromDs(expenses, "t_expenses")

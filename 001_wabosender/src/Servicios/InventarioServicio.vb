@@ -365,6 +365,7 @@ Namespace Servicios
 
                             Next
                         Catch ex As Exception
+                            Throw
                         End Try
                     End If
                 End If
@@ -456,11 +457,11 @@ Namespace Servicios
             builder.Append("SET done = ")
             builder.Append(FormatD((row("done")), Util.Common.Format.String, "NULL"))                          '1
 
-            builder.Append("WHERE #DATE_TO_STRING#(date_,#DATE_TO_STRING_FORMAT#) = ")
+            builder.Append(" WHERE #DATE_TO_STRING#(date_,#DATE_TO_STRING_FORMAT#) = ")
             builder.Append(FormatD((row("date_")), Util.Common.Format.Date, "NULL"))                           '2
-            builder.Append("AND system_company_id = ")
+            builder.Append(" AND system_company_id = ")
             builder.Append(FormatD((row("system_company_id")), Util.Common.Format.String, "NULL"))             '3
-            builder.Append("AND route_id = ")
+            builder.Append(" AND route_id = ")
             builder.Append(FormatD((row("route_id")), Util.Common.Format.String, "NULL"))                      '4
             Return builder.ToString()
         End Function
@@ -491,6 +492,7 @@ Namespace Servicios
                                 Manager.ExecuteNonQuery(sql, tran)
                             Next
                         Catch ex As Exception
+                            Throw
                         End Try
                     End If
                 End If
@@ -509,6 +511,7 @@ Namespace Servicios
                 End If
             Catch ex As Exception
                 Manager.Transaction.Rollback(tran)
+                blnErrorInFile = True
                 RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar Tareas de Inventario: " & ex.Message)
             End Try
 
@@ -776,8 +779,14 @@ Namespace Servicios
                     builder.Append(FormatD((row("on_hand")), Util.Common.Format.Numeric, "NULL"))        '8
                     builder.Append(" , last_date = ")
                     builder.Append(FormatD((row("last_date")), Util.Common.Format.Date, "NULL"))         '10
-                    builder.Append(" , status = '")
-                    builder.Append(FormatD((row("status")), Util.Common.Format.Date, "NULL"))
+                    builder.Append(" , status = ")
+                    builder.Append(FormatD((row("status")), Util.Common.Format.String, "NULL"))
+                    builder.Append(" where customer_id = '")
+                    builder.Append(row("customer_id").ToString().Replace("'", "''"))
+                    builder.Append("' and item_id = '")
+                    builder.Append(row("item_id").ToString().Trim().Replace("'", "''"))
+                    builder.Append("' and warehouse_id = '")
+                    builder.Append(row("warehouse_id").ToString().Trim().Replace("'", "''"))
                     builder.Append("' ")
                     Return builder.ToString()
                 Else
@@ -852,6 +861,7 @@ Namespace Servicios
                                 Manager.ExecuteNonQuery(sql, tran)
                             Catch ex As Exception
                                 RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar POP: " & sql & " " & ex.Message)
+                                Throw
                             End Try
                         Next
                     End If

@@ -71,7 +71,7 @@ Namespace Servicios
                             Manager.ExecuteNonQuery(GetSqlSaleGoalXCustomerDetUpdate(builder, dr), transactionId)
                         Next
                     Catch ex As Exception
-                        ' ¿que cn?
+                        Throw
                     End Try
                 End If
 
@@ -83,7 +83,7 @@ Namespace Servicios
                             Manager.ExecuteNonQuery(GetSqlSaleGoalXRouteDetUpdate(builder, dr), transactionId)
                         Next
                     Catch ex As Exception
-                        ' ¿que cn?
+                        Throw
                     End Try
                 End If
 
@@ -94,7 +94,7 @@ Namespace Servicios
                             Me.GenerarUpdateObjetivosXFam(dr, routeId, systemCompanyId, transactionId)
                         Next
                     Catch ex As Exception
-                        ' ¿que cn?
+                        Throw
                     End Try
                 End If
 

@@ -1026,7 +1026,7 @@ Namespace Servicios
                     Next
                 Next
             Catch ex As Exception
-
+                Throw
             End Try
 
 

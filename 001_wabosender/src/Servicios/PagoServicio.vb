@@ -190,7 +190,7 @@ Namespace Servicios
             builder.Append(" , ")
             ' Only doc_total is reduced by the applied sums. doc_total_fc on the next line keeps
             ' the file value.
-            builder.Append(FormatD(row.Item("doc_total"), Format.Numeric, "0") - Convert.ToDouble(pagosMmt))
+            builder.Append((Convert.ToDecimal(FormatD(row.Item("doc_total"), Format.Numeric, "0"), CultureInfo.InvariantCulture) - pagosMmt).ToString(CultureInfo.InvariantCulture))
             builder.Append(" , ")
             builder.Append(FormatD(row.Item("doc_total_fc"), Format.Numeric))
             builder.Append(" , ")
@@ -614,6 +614,7 @@ Namespace Servicios
                             map.Add(docEntryHh, doc_entry)
                         Next
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     Dim linking As Boolean
@@ -631,6 +632,7 @@ Namespace Servicios
                             Manager.ExecuteNonQuery(Me.GetTPaymentCheckSql(builder, row, CStr(map(CStr(row.Item("doc_entry")))), linking), trans)
                         Next
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     ' The invoice insert reads 16 columns. A table with 20 or more also carries
@@ -642,6 +644,7 @@ Namespace Servicios
                             Manager.ExecuteNonQuery(Me.GetTPaymentInvoiceSql(builder, row, CStr(map(CStr(row.Item("doc_entry")))), linking), trans)
                         Next
                     Catch ex As Exception
+                        Throw
                     End Try
 
 
@@ -655,6 +658,7 @@ Namespace Servicios
                                 Manager.ExecuteNonQuery(Me.GetTPaymentCreditSql(builder, row, CStr(map(CStr(row.Item("doc_entry")))), linking), trans)
                             Next
                         Catch ex As Exception
+                            Throw
                         End Try
                     End If
 
@@ -693,7 +697,7 @@ Namespace Servicios
 
                             Next
                         Catch
-
+                            Throw
                         End Try
 
                     End If
@@ -730,6 +734,7 @@ Namespace Servicios
 
                             Next
                         Catch
+                            Throw
                         End Try
                     End If
 
@@ -745,8 +750,9 @@ Namespace Servicios
                             Next
                         Catch ex As Exception
                             ' Only this table reports a failure per row, with the exception and
-                            ' the SQL. Processing then goes on to the cleanup and the save.
+                            ' the SQL, before the outer handler rolls the payments back.
                             RaiseEvent OcurrioUnError(Me.FileInfo.Name & ex.ToString & query)
+                            Throw
                         End Try
                     End If
 

@@ -233,13 +233,14 @@ Namespace Servicios
         Private Function MoveTmpFileToError() As String
             Try
 
+                ' A move fails if the target exists, so an older error copy is removed first.
+                If System.IO.File.Exists(ErrorPath + FileInfo.Name) Then System.IO.File.Delete(ErrorPath + FileInfo.Name)
                 If (System.IO.File.Exists(TempPath + FileInfo.Name)) Then
                     System.IO.File.Move(TempPath + FileInfo.Name, ErrorPath + FileInfo.Name)
                 Else
-                    ' FileInfo.MoveTo fails if the target exists, so an older error copy is
-                    ' removed first.
-                    If System.IO.File.Exists(ErrorPath + FileInfo.Name) Then System.IO.File.Delete(ErrorPath + FileInfo.Name)
-                    FileInfo.MoveTo(ErrorPath + FileInfo.Name)
+                    ' Without a temp copy the package itself is copied: it still goes on to
+                    ' processed, as after a temp copy's move.
+                    FileInfo.CopyTo(ErrorPath + FileInfo.Name)
                 End If
 
                 Return "Archivo " & FileInfo.Name & " movido a archivos errados"
@@ -308,6 +309,7 @@ Namespace Servicios
                     RaiseEvent ProcessingFile(FileInfo.Name + " En Proceso ")
                     RaiseEvent ProcessingFile(FileInfo.Name & " No contiene información de Ruta ")
                     RaiseEvent ProcessedFile(FileInfo.Name & "  Procesado")
+                    DeleteProcessedFile()
                     MoveToProccessedFile()
                     Exit Sub
                 End If
@@ -412,8 +414,8 @@ Namespace Servicios
 
                     Next
                 Catch ex As Exception
-                    ' An exception stops the remaining sets and is only logged. Whether the file
-                    ' then goes to error depends solely on _blnErrorInFile.
+                    ' An exception stops the remaining sets, is logged and sends the file to error.
+                    _blnErrorInFile = True
                     Helper.RegistrarError("Error al enviar datos", System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, Manager)
                 End Try
             Else

@@ -175,6 +175,9 @@ Public Class ProcessService
                 End Try
 
             Loop While j = 1
+        Else
+            ' The zips left in processing wait for the recovery: another pass would only find them again.
+            Return ""
         End If
         GC.Collect()
         ' Zips still in processing start another full pass. Duplicate cleanup only runs once the

@@ -28,6 +28,7 @@ Public Class SeguridadServicio : Inherits Common
                         Manager.ExecuteNonQuery(DarUpdateCodigoDeAutorizacion(strSql, dr), trans)
                     Next
                 Catch
+                    Throw
                 End Try
             End If
             RemoveDtFromDs(surveyResult, "T_AUTHORIZATION_CODES")

@@ -124,8 +124,7 @@ Namespace Util
                 Case Format.String
                     Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatString(dato)
                 Case Format.ByteArray
-                    Dim byteVacio As Byte = Nothing
-                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatByteArray(CType(byteVacio, Object))
+                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatByteArray(dato)
             End Select
 
             ' Reached only for a formato outside the five enum members.

@@ -82,11 +82,11 @@ Namespace Util
             Dim XmlDs As New DataSet("New DataSet")
             Dim myXmlTextReader As XmlTextReader
             Try
-                Dim myFileStream As New FileStream(fileName, FileMode.Open)
-                myXmlTextReader = New XmlTextReader(myFileStream)
-                XmlDs.ReadXml(myXmlTextReader)
-                myXmlTextReader.Close()
-                myFileStream.Close()
+                Using myFileStream As New FileStream(fileName, FileMode.Open)
+                    myXmlTextReader = New XmlTextReader(myFileStream)
+                    XmlDs.ReadXml(myXmlTextReader)
+                    myXmlTextReader.Close()
+                End Using
 
                 Return XmlDs
             Catch ex As Exception
@@ -187,7 +187,7 @@ Namespace Util
             originApp = My.Application.Info.AssemblyName
             originMethod = If(metodo Is Nothing, "", metodo)
             ' Only a Win32Exception supplies a native code. Every other exception leaves it empty.
-            nativeErrorCode = If(TypeOf excepcion Is ComponentModel.Win32Exception, CType(excepcion, ComponentModel.Win32Exception).ErrorCode, "")
+            nativeErrorCode = If(TypeOf excepcion Is ComponentModel.Win32Exception, CType(excepcion, ComponentModel.Win32Exception).NativeErrorCode, "")
 
             eventId = 0
 
