@@ -457,8 +457,10 @@ Namespace Servicios
             builder.Append("SET done = ")
             builder.Append(FormatD((row("done")), Util.Common.Format.String, "NULL"))                          '1
 
-            builder.Append(" WHERE #DATE_TO_STRING#(date_,#DATE_TO_STRING_FORMAT#) = ")
+            ' The task's day is compared as text on both sides.
+            builder.Append(" WHERE #DATE_TO_STRING#(date_,#DATE_TO_STRING_FORMAT#) = #DATE_TO_STRING#(")
             builder.Append(FormatD((row("date_")), Util.Common.Format.Date, "NULL"))                           '2
+            builder.Append(",#DATE_TO_STRING_FORMAT#)")
             builder.Append(" AND system_company_id = ")
             builder.Append(FormatD((row("system_company_id")), Util.Common.Format.String, "NULL"))             '3
             builder.Append(" AND route_id = ")

@@ -97,6 +97,29 @@ Public Module Bandeja
         Return mensajes
     End Function
 
+    ' A company id longer than the columns that hold it: the database refuses its row.
+    Public ReadOnly EmpresaLarga As New String("E"c, 30)
+
+    ' A copy of the data set with one more row in the table (column name, value, ...).
+    Public Function ConFila(ByVal ds As DataSet, ByVal tabla As String, ParamArray pares As Object()) As DataSet
+        Dim copia As DataSet = ds.Copy()
+        Dim fila As DataRow = copia.Tables(tabla).NewRow()
+        For i As Integer = 0 To pares.Length - 1 Step 2
+            fila(CStr(pares(i))) = pares(i + 1)
+        Next
+        copia.Tables(tabla).Rows.Add(fila)
+        Return copia
+    End Function
+
+    ' Runs the data set as a package lying in processing of a new inbox, which goes to errors;
+    ' returns its messages.
+    Public Function Errado(ByVal ds As DataSet) As String
+        Dim bandeja As String = NuevaBandeja()
+        Dim mensajes As String = String.Join(" | ", Procesar(bandeja, Paquete(ds, bandeja & "processing/", "mal.zip")))
+        Assert.True(File.Exists(bandeja & "errors/mal.zip"), mensajes)
+        Return mensajes
+    End Function
+
     ' Packages that reach processed leave no copy in temp.
     Public Sub EsperarProcesado(ByVal bandeja As String, ByVal nombre As String, ByVal mensajes As List(Of String))
         Assert.True(File.Exists(bandeja & "processed/" & nombre), String.Join(" | ", mensajes))

@@ -58,11 +58,21 @@ Public Class ClientesTests
         ' Billing and general data updates are stored for the office, by route and seller.
         Assert.Equal("123-4 Tienda VR7C", Lista("select nit || ' ' || trade_name || ' ' || slp_code from t_customer_inv_updates where route_id = 'R7C'"))
         Assert.Equal("5554 Calle 2 VR7C", Lista("select telephone || ' ' || address || ' ' || slp_code from t_customer_gen_updates where route_id = 'R7C'"))
+
+        ' A display, route or address row that the database refuses rolls every customer back.
+        For Each mala In {ConFila(ds, "t_display_adversiting", "route_id", "R7C", "customer_id", "C7T2", "system_company_id", EmpresaLarga),
+                          ConFila(ds, "t_customers_x_t_route", "customer_id", "C7T1", "system_company_id", "EMP1", "day_", "1", "week_", "1", "priority", "5", "deactivate", "NO"),
+                          ConFila(ds, "t_address_x_customer", "customer_id", "TMP1", "name", "Otra", "level_id", "1", "system_company_id", EmpresaLarga)}
+            Errado(mala)
+        Next
+        Assert.Equal("2", Lista("select count(*) from t_new_customer where route_id = 'R7C'"))
+        Assert.Equal("5 Y", Lista("select priority || ' ' || deactivate from t_customers_x_t_route where route_id = 'R7C'"))
     End Sub
 
     <Fact>
     Public Sub InventariosConsignacionYPop()
-        Borrar("system_company_id = 'E7I'", "t_inventory_list", "t_inventory_list_detail", "t_invtask_serie_x_row", "t_inventory_promotional", "t_inventory_promotional_detail", "t_customer_consignment", "t_customer_consignment_row", "t_customer_pop")
+        Borrar("system_company_id = 'E7I'", "t_inventory_list", "t_inventory_list_detail", "t_invtask_serie_x_row", "t_inventory_promotional", "t_inventory_promotional_detail", "t_customer_consignment", "t_customer_consignment_row", "t_customer_pop", "t_inventory_task")
+        Sql("insert into t_inventory_task values (TO_DATE('01-03-2024', 'DD-MM-YYYY'), 'E7I', 'R7I', 'N')")
         Sql("insert into t_customer_pop (system_company_id, customer_id, item_id, warehouse_id, status, on_hand) select 'E7I', 'C7P1', 'P1', 'B01', 'NEW', 1 from dual union all select 'E7I', 'C7P1', 'P2', 'B01', 'NEW', 1 from dual union all select 'E7I', 'C7P2', 'P1', 'B01', 'NEW', 9 from dual")
         Dim ds As DataSet = NuevoPaquete("R7I", "inventory_task")
         Tabla(ds, "t_inventory_list", "doc_entry:n, system_company_id, doc_num:n, user_name, location_id, doc_type, canceled, printed, date_:d, user_id, serie_id, serie_type, update_date:d, cancel_date:d, warehouse_id, route_id, sync, type_document, times_printed:n",
@@ -77,7 +87,8 @@ Public Class ClientesTests
         Tabla(ds, "t_customer_consignment_row", "doc_entry:n, system_company_id, line_num:n, item_code, description, family_id, family_dsc, brand_id, brand_dsc, flavor_id, flavor_dsc, lot_id, quantity:n, input_qty:n, original_qty:n, price:n, currency, line_total:n, open_sum:n, disc_prcnt:n, promotional, selling_um, conversion_factor:n",
               {1, "E7I", 0}, {1, "E7I", 1}, {2, "E7I", 0})
         Tabla(ds, "t_customer_pop", "customer_id, system_company_id, item_id, description, warehouse_id, status, on_hand:n, last_date:d, lot_id, initial_on_hand:n, initial_date:d",
-              {"C7P1", "E7I", "P3", "Cartel", "B01", "NEW", 1}, {"C7P1", "E7I", "P2", "Hielera", "B01", "DEL", 0})
+              {"C7P1", "E7I", "P3", "Cartel", "B01", "NEW", 1}, {"C7P1", "E7I", "P2", "Hielera", "B01", "DEL", 0}, {"C7P2", "E7I", "P1", Nothing, "B01", "UPD", 4})
+        Tabla(ds, "t_inventory_task", "date_:d, system_company_id, route_id, done", {#3/1/2024 3:00:00 PM#, "E7I", "R7I", "Y"})
         Enviar(ds)
 
         ' A repeated item of one list is written once; each header gets its own number for its lines.
@@ -86,8 +97,22 @@ Public Class ClientesTests
         Assert.Equal("1 S-1|2 S-2", Lista("select l.doc_entry_hh || ' ' || s.serie_num from t_inventory_list l join t_invtask_serie_x_row s on s.doc_entry = l.doc_entry where l.system_company_id = 'E7I' order by 1"))
         Assert.Equal("2", Lista("select count(*) from t_inventory_promotional_detail d join t_inventory_promotional p on p.doc_entry = d.doc_entry where p.system_company_id = 'E7I'"))
         Assert.Equal("2|1", Lista("select count(*) from t_customer_consignment_row r join t_customer_consignment c on c.doc_entry = r.doc_entry where c.system_company_id = 'E7I' group by doc_num order by doc_num"))
-        ' POP: a new item comes with its description, DEL removes the customer's item.
-        Assert.Equal("C7P1 P1 NEW 1 |C7P1 P3 NEW 1 Cartel|C7P2 P1 NEW 9 ", Lista("select customer_id || ' ' || item_id || ' ' || status || ' ' || round(on_hand) || ' ' || description from t_customer_pop where system_company_id = 'E7I' order by 1"))
+        ' POP: a new item comes with its description, DEL removes the customer's item, UPD updates it.
+        Const Pop As String = "select customer_id || ' ' || item_id || ' ' || status || ' ' || round(on_hand) || ' ' || description from t_customer_pop where system_company_id = 'E7I' order by 1"
+        Assert.Equal("C7P1 P1 NEW 1 |C7P1 P3 NEW 1 Cartel|C7P2 P1 UPD 4 ", Lista(Pop))
+        ' The task of that day is done.
+        Assert.Equal("Y", Lista("select done from t_inventory_task where route_id = 'R7I'"))
+
+        ' A promotional, task or POP row that the database refuses rolls its part back (the other
+        ' parts, each in a transaction of its own, are written again).
+        Errado(ConFila(ds, "t_inventory_promotional_detail", "doc_entry", 1, "system_company_id", EmpresaLarga))
+        Assert.Equal("2", Lista("select count(*) from t_inventory_promotional_detail where system_company_id = 'E7I'"))
+        Sql("update t_inventory_task set done = 'N' where route_id = 'R7I'")
+        Errado(ConFila(ds, "t_inventory_task", "date_", #3/1/2024#, "system_company_id", "E7I", "route_id", "R7I", "done", "NO"))
+        Assert.Equal("N", Lista("select done from t_inventory_task where route_id = 'R7I'"))
+        Dim antes As String = Lista(Pop)
+        Errado(ConFila(ds, "t_customer_pop", "customer_id", "C7P3", "system_company_id", EmpresaLarga, "item_id", "P9", "status", "NEW"))
+        Assert.Equal(antes, Lista(Pop))
     End Sub
 
     <Fact>
@@ -103,6 +128,18 @@ Public Class ClientesTests
         Assert.Equal("2 1500.5 12|3 800 5", Lista("select month_ || ' ' || cast(amount as double) || ' ' || qty_invoices from t_historic_drop_size where route_id = 'R7D' order by month_"))
         Assert.Equal("C7D1 2.5 4|C7D2 1 1", Lista("select card_code || ' ' || cast(avg_qty as double) || ' ' || times from t_avg_sale where route_id = 'R7D' order by 1"))
         Assert.Equal("3.25", Lista("select cast(avg_qty as double) from t_avg_sale_order where route_id = 'R7D' and card_code = 'C7D1'"))
+
+        ' A row of any of the tables that the database refuses rolls the history back; the package,
+        ' sent again without it, finds no rows held.
+        ds.Tables("t_historic_drop_size").Rows(0)("qty_invoices") = 99
+        For Each mala In {ConFila(ds, "t_historic_drop_size", "system_company_id", EmpresaLarga, "month_", 4, "year_", 2024),
+                          ConFila(ds, "t_avg_sale", "card_code", "C7D3", "item_code", "I1", "system_company_id", EmpresaLarga),
+                          ConFila(ds, "t_avg_sale_order", "card_code", "C7D3", "item_code", "I1", "system_company_id", EmpresaLarga)}
+            Errado(mala)
+        Next
+        Assert.Equal("2 1500.5 12|3 800 5", Lista("select month_ || ' ' || cast(amount as double) || ' ' || qty_invoices from t_historic_drop_size where route_id = 'R7D' order by month_"))
+        Enviar(ds)
+        Assert.Equal("2 1500.5 99|3 800 5", Lista("select month_ || ' ' || cast(amount as double) || ' ' || qty_invoices from t_historic_drop_size where route_id = 'R7D' order by month_"))
     End Sub
 
     <Fact>
@@ -121,6 +158,11 @@ Public Class ClientesTests
         Assert.Equal("nueva", Lista("select password from t_user where user_id = 'U7L'"))
         Assert.Equal("vieja nueva", Lista("select old_password || ' ' || new_password from t_password_log where owner_user_id = 'U7L'"))
         Assert.Equal("7701 - 100|7702 123 ", Lista("select doc_num || ' ' || nit_emisor || ' ' || cast(total as double) from t_report where route_id = 'R7L' order by doc_num"))
+
+        ' A log row that the database refuses rolls the whole log back.
+        Errado(ConFila(ds, "t_log_hh", "route_id", "R7L", "card_code", "C7L3", "system_company_id", EmpresaLarga))
+        Assert.Equal("2", Lista("select count(*) from t_log_hh where route_id = 'R7L'"))
+        Assert.Equal("1", Lista("select count(*) from t_password_log where owner_user_id = 'U7L'"))
     End Sub
 
     <Fact>
@@ -152,6 +194,9 @@ Public Class ClientesTests
         Assert.True(File.Exists(bandeja & "errors/R7E.zip"), texto)
         Assert.Equal("0", Lista("select count(*) from t_display_adversiting where route_id = 'R7E'"))
         Assert.Equal("vieja", Lista("select password from t_user where user_id = 'U7E'"))
+
+        ' A preset without a set name stops the sets after it and sends the package to errors.
+        Errado(NuevoPaquete("R7E", Nothing, "survey_result"))
     End Sub
 
 End Class

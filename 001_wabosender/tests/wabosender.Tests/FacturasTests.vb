@@ -69,6 +69,17 @@ Public Class FacturasTests
         Assert.Equal("5102|A", Valor("select f.doc_num, f.fel_estado from t_fel f join t_credit_note c on c.doc_entry = f.doc_entry and c.doc_num = f.doc_num where c.system_company_id = 'E5'"))
         Assert.Equal("50.500000|2024-05-06 07:08:09 30.000000 3.000000|10.000000", Valor("select amount, to_char(""DATE"", 'YYYY-MM-DD HH24:MI:SS') from t_electronic_transaction where system_company_id = 'E5'") & " " & Valor("select consumption from t_esfa_condo_hist_mst where system_company_id = 'E5'") & " " & Valor("select curr_qty, max_qty from t_promo_max_qty where system_company_id = 'E5'"))
         Assert.Equal("A|SE ENVIARON LOS DOCUMENTOS:  5001,5002 DE LA SERIE A5", Valor("select status, message from t_validate_docs_result where route_id = 'R5A'"))
+
+        ' A series, lot, e-pin or condition-group row of a new invoice that the database refuses
+        ' rolls the invoices back, the new one with them.
+        ds.Tables("t_invoice").Rows.Add(Doc(3, 5003))
+        ds.Tables("t_invoice_row").Rows.Add(3, 0, 1D, "E5")
+        Const E As String = "system_company_id"
+        For Each mala In {ConFila(ds, "T_INV_SERIE_X_ROW", "doc_entry", 3, E, EmpresaLarga), ConFila(ds, "T_INV_LOTS_X_ROW", "doc_entry", 3, E, EmpresaLarga),
+                          ConFila(ds, "T_EPIN_TRANSACTION", "doc_entry", 3, "DATE", Fecha, E, EmpresaLarga), ConFila(ds, "t_invoice_row_x_t_condition_group", "doc_entry", 3, E, EmpresaLarga)}
+            Errado(mala)
+        Next
+        Assert.Equal("5001 5002|2", Valor("select doc_num from t_invoice where system_company_id = 'E5' order by doc_num") & "|" & Valor("select count(*) from t_credit_note where system_company_id = 'E5'"))
     End Sub
 
     <Fact>

@@ -62,6 +62,17 @@ Public Class PagosTests
             " (select count(*) from t_payment_x_supply x where x.doc_entry = p.doc_entry)," &
             " (select sum(rec_total) from t_internal_reconciliation x where x.doc_entry = p.doc_entry)" &
             " from t_payment p where p.route_id = 'R601' order by 1"))
+
+        ' A row that the database refuses, in any of the tables, rolls every payment back.
+        Const E As String = "system_company_id"
+        For Each mala In {ConFila(ds, "t_payment", "doc_entry", 3, E, EmpresaLarga), ConFila(ds, "t_payment_checks", "doc_entry", 1, E, EmpresaLarga),
+                          ConFila(ds, "t_payment_invoices", "doc_entry", 1, E, EmpresaLarga), ConFila(ds, "t_payment_credits", "doc_entry", 2, E, EmpresaLarga),
+                          ConFila(ds, "T_PAYMENT_X_DEPOSIT", "DOC_ENTRY", 1, "LINK_DATE", F, "DEPOSIT_DATE", F, "INV_DOC_NUM", 1, E, EmpresaLarga),
+                          ConFila(ds, "T_PAYMENT_X_SUPPLY", "DOC_ENTRY", 2, "LINK_DATE", F, "SUPPLY_DATE", F, E, EmpresaLarga),
+                          ConFila(ds, "t_internal_reconciliation", "doc_entry_pymt", 1, E, EmpresaLarga)}
+            Errado(mala)
+        Next
+        Assert.Equal("2", Valores("select count(*) from t_payment where route_id = 'R601'"))
     End Sub
 
     <Fact>
@@ -89,6 +100,11 @@ Public Class PagosTests
             "select d.doc_entry_hh, d.doc_num, d.item_group, d.sync, count(r.doc_entry), sum(r.amount) from t_bank_deposit d" &
             " left join t_bank_deposit_row r on r.doc_entry = d.doc_entry where d.route_id = 'R603'" &
             " group by d.doc_entry_hh, d.doc_num, d.item_group, d.sync order by 1"))
+
+        ' A header or a row that the database refuses rolls every deposit back.
+        Errado(ConFila(ds, "t_bank_deposit", "doc_entry", 3, "system_company_id", EmpresaLarga))
+        Errado(ConFila(ds, "t_bank_deposit_row", "doc_entry", 2, "system_company_id", EmpresaLarga))
+        Assert.Equal("2", Valores("select count(*) from t_bank_deposit where route_id = 'R603'"))
     End Sub
 
     <Fact>
@@ -103,6 +119,10 @@ Public Class PagosTests
         Assert.Equal("6041 2 168|6042 1 10", Valores(
             "select e.doc_num, count(x.doc_entry), sum(x.amount) from t_expense e left join t_expenses_detail x on x.doc_entry = e.doc_entry" &
             " where e.route_id = 'R604' group by e.doc_num order by 1"))
+
+        ' A detail that the database refuses rolls every expense back.
+        Errado(ConFila(ds, "t_expenses_detail", "doc_entry", 2, "system_company_id", EmpresaLarga))
+        Assert.Equal("2", Valores("select count(*) from t_expense where route_id = 'R604'"))
     End Sub
 
     <Fact>
@@ -126,6 +146,16 @@ Public Class PagosTests
         Assert.Equal("R605 10 12 340.5|R699 0 0 0", Valores(
             "select r.route_id, r.curr_qty, f.curr_qty, f.curr_amount from t_sale_goal_x_route_detail r join t_sale_goal_x_family f" &
             " on f.route_id = r.route_id and f.sale_goal_id = r.sale_goal_id where r.sale_goal_id = 6051 order by 1"))
+
+        ' A quantity that the database refuses, in any of the tables, rolls every goal back.
+        Dim m As Decimal = Decimal.MaxValue
+        For Each mala In {ConFila(ds, "t_sale_goal_x_customer_detail", "sale_goal_id", 6051, "system_company_id", "EMP1", "customer_id", "C6052", "item_id", "I1", "curr_qty", m),
+                          ConFila(ds, "t_sale_goal_x_route_detail", "sale_goal_id", 6051, "system_company_id", "EMP1", "route_id", "R605", "item_id", "I1", "curr_qty", m),
+                          ConFila(ds, "t_sale_goal_x_family", "SALE_GOAL_ID", 6051, "FAMILY_ID", "F1", "CURR_QTY", m, "CURR_AMOUNT", 1)}
+            mala.Tables("t_sale_goal_x_customer_detail").Rows(0)("curr_qty") = 8
+            Errado(mala)
+        Next
+        Assert.Equal("C6051 7|C6052 0", Valores("select customer_id, curr_qty from t_sale_goal_x_customer_detail where sale_goal_id = 6051 order by 1"))
     End Sub
 
     <Fact>
@@ -142,6 +172,12 @@ Public Class PagosTests
         Assert.Equal("R606 1 VR606 08:30 17:30|R699 0   ", Valores(
             "select route_id, status_2, sale_employee_id, to_char(start_date, 'HH24:MI'), to_char(end_date, 'HH24:MI')" &
             " from t_authorization_codes where authorization_code = 'A6061' order by 1"))
+
+        ' A status that the database refuses rolls every code back.
+        Dim malo As DataSet = ConFila(ds, "T_AUTHORIZATION_CODES", "AUTHORIZATION_CODE", "A6061", "SYSTEM_COMPANY_ID", "EMP1", "ROUTE_ID", "R699", "STATUS_2", 99999999999D)
+        malo.Tables("T_AUTHORIZATION_CODES").Rows(0)("STATUS_2") = 2
+        Errado(malo)
+        Assert.Equal("R606 1|R699 0", Valores("select route_id, status_2 from t_authorization_codes where authorization_code = 'A6061' order by 1"))
     End Sub
 
     <Fact>
@@ -173,6 +209,16 @@ Public Class PagosTests
         ' The removed ones' rows go with them.
         Assert.Equal(pagos(0) & " 6|" & pagos(2) & " 6", Valores("select doc_entry, count(*) from (" & Hijas & ") x where doc_entry in (" & String.Join(",", pagos) & ") group by doc_entry order by 1"))
         Assert.Equal(depositos(0) & " 1|" & depositos(2) & " 1", Valores("select doc_entry, count(*) from t_bank_deposit_row where doc_entry in (" & String.Join(",", depositos) & ") group by doc_entry order by 1"))
+
+        ' A pass that finds a package left in processing stops there and says so: the recovery takes it.
+        Dim quieta As String = NuevaBandeja()
+        Paquete(NuevoPaquete("R609"), quieta & "processing/", "quedado.zip")
+        Dim detenido As New ProcessService(quieta & "processed/", quieta & "errors/", quieta & "processing/", quieta & "pending/", quieta & "temp/", "1")
+        mensajes.Clear()
+        AddHandler detenido.FatalError, Sub(m) mensajes.Add(m)
+        detenido.StarProcess(Db)
+        Assert.Single(mensajes)
+        Assert.True(File.Exists(quieta & "processing/quedado.zip"))
     End Sub
 
 End Class
