@@ -118,8 +118,7 @@ Namespace Dialects
         End Function
 
         Protected Function _UpdateField(ByVal field As ExpressionBuilder, ByVal value As Object) As String
-            Dim athom As String = field.expression & " = " & value.ToString
-            Return athom
+            Return field.expression & " = " & value.ToString
         End Function
 
         Protected Function _BuildStatement(ByVal qb As QueryBuilder) As String
