@@ -756,7 +756,7 @@ Public MustInherit Class DBManager
 
                     detAttachInfoRows = dsAttachInfo.Tables(0).Select(strQueries(inc_f))
                     Dim oRow As DataRow = dsAttachInfo.Tables(0).NewRow()
-                    Dim bnewfile As Boolean = (detAttachInfoRows.Length = 0)
+                    Dim bnewrow As Boolean = (detAttachInfoRows.Length = 0)
 
                     For Each dr In aAttachInfoRows
 
@@ -764,7 +764,7 @@ Public MustInherit Class DBManager
                             wsRow.Cells(ic).Data.Text = cls_helper.Encrypt(wsRow.Cells(ic).Data.Text, cls_helper.encrypt_key)
                         End If
 
-                        If bnewfile Then
+                        If bnewrow Then
                             If Me.AutoInc(dr("ColumnName").ToString(), strTableName) = "1" Then
                                 oRow(dr("ColumnName").ToString()) = GetSequenceValue("S_" & strTableName.Substring(2))
                             Else
@@ -783,7 +783,7 @@ Public MustInherit Class DBManager
                         ic = ic + 1
                     Next
 
-                    If bnewfile Then
+                    If bnewrow Then
                         dsAttachInfo.Tables(0).Rows.Add(oRow)
                     End If
 
