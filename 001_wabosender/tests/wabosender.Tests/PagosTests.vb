@@ -148,10 +148,10 @@ Public Class PagosTests
             " on f.route_id = r.route_id and f.sale_goal_id = r.sale_goal_id where r.sale_goal_id = 6051 order by 1"))
 
         ' A quantity that the database refuses, in any of the tables, rolls every goal back.
-        Dim m As Decimal = Decimal.MaxValue
-        For Each mala In {ConFila(ds, "t_sale_goal_x_customer_detail", "sale_goal_id", 6051, "system_company_id", "EMP1", "customer_id", "C6052", "item_id", "I1", "curr_qty", m),
-                          ConFila(ds, "t_sale_goal_x_route_detail", "sale_goal_id", 6051, "system_company_id", "EMP1", "route_id", "R605", "item_id", "I1", "curr_qty", m),
-                          ConFila(ds, "t_sale_goal_x_family", "SALE_GOAL_ID", 6051, "FAMILY_ID", "F1", "CURR_QTY", m, "CURR_AMOUNT", 1)}
+        Dim maximo As Decimal = Decimal.MaxValue
+        For Each mala In {ConFila(ds, "t_sale_goal_x_customer_detail", "sale_goal_id", 6051, "system_company_id", "EMP1", "customer_id", "C6052", "item_id", "I1", "curr_qty", maximo),
+                          ConFila(ds, "t_sale_goal_x_route_detail", "sale_goal_id", 6051, "system_company_id", "EMP1", "route_id", "R605", "item_id", "I1", "curr_qty", maximo),
+                          ConFila(ds, "t_sale_goal_x_family", "SALE_GOAL_ID", 6051, "FAMILY_ID", "F1", "CURR_QTY", maximo, "CURR_AMOUNT", 1)}
             mala.Tables("t_sale_goal_x_customer_detail").Rows(0)("curr_qty") = 8
             Errado(mala)
         Next
