@@ -32,8 +32,6 @@ Public Class FacturasTests
         Return String.Join(" ", Filas(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
     End Function
 
-    ' Bandeja.Ajuste saves the setting, but under Mono RefreshSection does nothing: the client
-    ' configuration system keeps the file it read (field cfg) until it is dropped to be read again.
     Public Sub New()
         For Each t In {"t_invoice", "t_invoice_row", "t_credit_note", "t_credit_note_row", "t_inv_lots_x_row", "t_inv_serie_x_row", "t_electronic_transaction", "t_epin_transaction", "t_invoice_x_cond_group", "t_promo_max_qty", "t_esfa_condo_hist_mst", "t_esfa_prop_hist_mst"}
             Db.ExecuteNonQuery("delete from " & t & " where system_company_id = 'E5'", -1)

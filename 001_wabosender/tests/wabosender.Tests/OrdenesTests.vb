@@ -28,8 +28,6 @@ Public Class OrdenesTests
         Db.ExecuteNonQuery()
     End Sub
 
-    ' Mono's configuration system keeps the settings it read first (its RefreshSection does
-    ' nothing): after Ajuste they are dropped, to be read again from the file.
     Private Shared Function Textos(ByVal sql As String) As String()
         Return Filas(sql).Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray()
     End Function

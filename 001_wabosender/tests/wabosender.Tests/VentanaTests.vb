@@ -37,7 +37,9 @@ Public Class Ventana
     End Function
 
     Public Shared Function Abrir(ByVal antes As Action(Of String)) As Ventana
-        Dim inbox As String = If(Db Is Nothing, "", "") & New ws_esfa_mobile.ws_esfa_mobile3_8().get_inbox_path()
+        ' Bandeja keeps the program's settings before the first web service client takes them over.
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(Bandeja).TypeHandle)
+        Dim inbox As String = New ws_esfa_mobile.ws_esfa_mobile3_8().get_inbox_path()
         For Each carpeta In {"pending", "processing", "errors", "processed", "temp"}
             For Each f In Directory.GetFiles(inbox & carpeta)
                 File.Delete(f)
