@@ -67,7 +67,7 @@ Namespace Servicios
             If row.Table.Columns.Contains("series") Then
                 customerNum = row("customer_id").ToString().Trim
             Else
-                customerNum = DirectCast(Manager, Cytenor.Data.DBManager).GetSequenceValue("s_new_customer")
+                customerNum = Manager.GetSequenceValue("s_new_customer")
             End If
 
             If ds.Tables.Contains("t_address_x_customer") Then
@@ -280,7 +280,7 @@ Namespace Servicios
         ''' changes only its priority and deactivation fields.
         ''' </summary>
         Private Sub GenerarQueryUpdateClientesXRuta(ByVal dr As DataRow, ByVal strIdRuta As String, ByVal strIdEmpresa As String, ByVal intIdTransaccion As Integer)
-            With DirectCast(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .From("T_CUSTOMERS_X_T_ROUTE ")
                 .Update("PRIORITY", dr("PRIORITY"))
                 .Update("DEACTIVATE", dr("DEACTIVATE").ToString)
@@ -297,7 +297,7 @@ Namespace Servicios
                 .Where("DAY_", Cytenor.Data.QueryBuilder.RelOps.Equals, dr("DAY_").ToString, False)
                 .Where("WEEK_", Cytenor.Data.QueryBuilder.RelOps.Equals, dr("WEEK_").ToString, False)
             End With
-            DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)
+            Manager.ExecuteNonQuery(intIdTransaccion)
         End Sub
         ''' <summary>
         ''' Contact rows are stored under the route being loaded, not under any route carried in the
@@ -323,7 +323,7 @@ Namespace Servicios
             Return sb.ToString
         End Function
         Private Sub GenerarInsertDatosFact(ByVal dr As DataRow, ByVal strIdRuta As String, ByVal strIdEmpresa As String, ByVal intIdTransaccion As Integer, ByVal userId As String)
-            With DirectCast(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .From("T_CUSTOMER_INV_UPDATES")
                 .Insert("CUSTOMER_ID", dr("CUSTOMER_ID").ToString)
                 If dr.Table.Columns.Contains("system_company_id") Then
@@ -341,11 +341,11 @@ Namespace Servicios
                 .Insert("SLP_CODE", userId)
                 .Insert("ESFA_STATUS", "0")
             End With
-            DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)
+            Manager.ExecuteNonQuery(intIdTransaccion)
         End Sub
 
         Private Sub GenerarInsertDatosGen(ByVal dr As DataRow, ByVal strIdRuta As String, ByVal strIdEmpresa As String, ByVal strIdVendedor As String, ByVal intIdTransaccion As Integer)
-            With DirectCast(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .From("T_CUSTOMER_GEN_UPDATES")
                 .Insert("CUSTOMER_ID", dr("CUSTOMER_ID").ToString)
                 If dr.Table.Columns.Contains("system_company_id") Then
@@ -360,14 +360,14 @@ Namespace Servicios
                 .Insert("ROUTE_ID", strIdRuta)
                 .Insert("SLP_CODE", strIdVendedor)
             End With
-            DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)
+            Manager.ExecuteNonQuery(intIdTransaccion)
         End Sub
         ''' <summary>
         ''' USER_ID repeats the row's SLP_CODE. The error and reference columns get fixed initial
         ''' values.
         ''' </summary>
         Private Sub GenerarInsertDireccionesPorCliente(ByVal dr As DataRow, ByVal strIdRuta As String, ByVal intIdTransaccion As Integer)
-            With DirectCast(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .From("T_ADDRESS_X_CUSTOMER")
                 .Insert("system_company_id", dr("system_company_id").ToString)
                 .Insert("customer_id", dr("customer_id").ToString)
@@ -388,7 +388,7 @@ Namespace Servicios
                 .Insert("ROUTE_ID", strIdRuta)
                 .Insert("USER_ID", dr("SLP_CODE").ToString)
             End With
-            DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)
+            Manager.ExecuteNonQuery(intIdTransaccion)
         End Sub
         ''' <summary>
         ''' Loads display, new customer, route assignment, address and contact tables in that order.
@@ -403,7 +403,7 @@ Namespace Servicios
             Try
                 ' If the transaction cannot be started, there is nothing to roll back, so the
                 ' method reports the error and stops.
-                intIdTransaction = DirectCast(Manager, Cytenor.Data.DBManager).Transaction.Begin()
+                intIdTransaction = Manager.Transaction.Begin()
             Catch ex As Exception
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar información de clientes ")
@@ -501,14 +501,14 @@ Namespace Servicios
                 ' The commit depends on the saved file. If saving fails, the database writes are
                 ' rolled back.
                 If SaveTempFile(customer) Then
-                    DirectCast(Me.Manager, Cytenor.Data.DBManager).Transaction.Commit(intIdTransaction)
+                    Me.Manager.Transaction.Commit(intIdTransaction)
                 Else
-                    DirectCast(Me.Manager, Cytenor.Data.DBManager).Transaction.Rollback(intIdTransaction)
+                    Me.Manager.Transaction.Rollback(intIdTransaction)
                     blnErrorInFile = True
                     RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar información de clientes ")
                 End If
             Catch ex As Exception
-                DirectCast(Me.Manager, Cytenor.Data.DBManager).Transaction.Rollback(intIdTransaction)
+                Me.Manager.Transaction.Rollback(intIdTransaction)
                 blnErrorInFile = True
                 ' The message includes the last SQL text built, which may belong to a statement
                 ' from an earlier table.

@@ -55,7 +55,7 @@ Namespace Servicios
             Dim builder As New StringBuilder
 
             Try
-                transactionId = DirectCast(Manager, Cytenor.Data.DBManager).Transaction.Begin
+                transactionId = Manager.Transaction.Begin
             Catch ex As Exception
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(FileInfo.Name & " Error al sincronizar objetivos de venta: " & ex.Message)
@@ -108,21 +108,21 @@ Namespace Servicios
 
                 End If
                 If SaveTempFile(saleGoals) Then
-                    DirectCast(Manager, Cytenor.Data.DBManager).Transaction.Commit(transactionId)
+                    Manager.Transaction.Commit(transactionId)
                 Else
-                    DirectCast(Manager, Cytenor.Data.DBManager).Transaction.Rollback(transactionId)
+                    Manager.Transaction.Rollback(transactionId)
                     blnErrorInFile = True
                     RaiseEvent OcurrioUnError(FileInfo.Name & " Error al sincronizar objetivos de venta")
                 End If
             Catch ex As Exception
-                DirectCast(Manager, Cytenor.Data.DBManager).Transaction.Rollback(transactionId)
+                Manager.Transaction.Rollback(transactionId)
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(FileInfo.Name & " Error al sincronizar objetivos de venta: " & ex.Message)
             End Try
         End Sub
 
         Private Sub GenerarUpdateObjetivosXFam(ByVal dr As DataRow, ByVal strIdRuta As String, ByVal strIdEmpresa As String, ByVal intIdTransaccion As Integer)
-            With DirectCast(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .From("T_SALE_GOAL_X_FAMILY ")
                 .Update("CURR_QTY", dr("CURR_QTY"))
                 .Update("CURR_AMOUNT", dr("CURR_AMOUNT"))
@@ -132,7 +132,7 @@ Namespace Servicios
                 .Where("FAMILY_ID", QueryBuilder.RelOps.Equals, dr("FAMILY_ID").ToString)
             End With
 
-            DirectCast(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(intIdTransaccion)
+            Manager.ExecuteNonQuery(intIdTransaccion)
         End Sub
         Public Event OcurrioUnError As Action(Of String)
     End Class
