@@ -205,7 +205,6 @@ Namespace Servicios
               ' Both tables share UpdateAvgSale; only the table name differs.
               tabla = "t_avg_sale"
               If Not UpdateAvgSale(builder, row, routeId, tabla, intIdTransaccion) Then
-                tabla = "t_avg_sale"
                 InsertAvgSale(builder, row, routeId, tabla)
                 Manager.ExecuteNonQuery(builder.ToString, intIdTransaccion)
               End If
@@ -227,7 +226,6 @@ Namespace Servicios
 
               tabla = "t_avg_sale_order"
               If Not UpdateAvgSale(builder, row, routeId, tabla, intIdTransaccion) Then
-                tabla = "t_avg_sale_order"
                 InsertAvgSale(builder, row, routeId, tabla)
                 Manager.ExecuteNonQuery(builder.ToString, intIdTransaccion)
               End If

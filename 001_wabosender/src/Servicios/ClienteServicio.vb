@@ -305,7 +305,6 @@ Namespace Servicios
         ''' </summary>
         Private Function GetSqlContactUpdates(ByVal row As DataRow, ByVal strIdRuta As String) As String
             Dim sb As New StringBuilder()
-            sb.Length = 0
             sb.Append("insert into T_CONTACT_UPDATES (CONTACT_ID, CUSTOMER_ID, NAME, COMMENTS, ROUTE_ID, ESFA_STATUS) values ( ")
             sb.Append(FormatD(row("CONTACT_ID"), Common.Format.String, "NULL"))
             sb.Append(",")

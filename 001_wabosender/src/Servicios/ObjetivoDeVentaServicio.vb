@@ -102,9 +102,7 @@ Namespace Servicios
                 RemoveDtFromDs(saleGoals, "t_sale_goal_x_customer_detail")
 
                 If saleGoals.Tables("t_presets").Select(" set_name = 'sale_goal'").Length > 0 Then
-                    Dim row As DataRow
-                    row = saleGoals.Tables("t_presets").Select(" set_name = 'sale_goal'")(0)
-                    row.Delete()
+                    saleGoals.Tables("t_presets").Select(" set_name = 'sale_goal'")(0).Delete()
 
                 End If
                 If SaveTempFile(saleGoals) Then
