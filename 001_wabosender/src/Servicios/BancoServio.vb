@@ -198,16 +198,16 @@ Namespace Servicios
       Try
         If deposit.Tables("t_bank_deposit") IsNot Nothing _
           AndAlso deposit.Tables("t_bank_deposit").Rows.Count > 0 Then
-          Dim l As Long, docPk As String, docEntryHH As String
+          Dim rowsAffected As Long, docPk As String, docEntryHH As String
 
           Try
 
             For Each row As DataRow In deposit.Tables("t_bank_deposit").Rows
               docPk = Me.Manager.GetSequenceValue("s_bank_deposit")
               docEntryHH = CStr(row.Item("doc_entry"))
-              l = Manager.ExecuteNonQuery(GetTDespositBankSlq(builder, row, routeId, docPk, docEntryHH), intIdTransaccion)
+              rowsAffected = Manager.ExecuteNonQuery(GetTDespositBankSlq(builder, row, routeId, docPk, docEntryHH), intIdTransaccion)
               ' Detail rows are written only when the header insert affected exactly one row.
-              If l = 1 Then
+              If rowsAffected = 1 Then
 
                 If deposit.Tables("t_bank_deposit_row") IsNot Nothing _
             AndAlso deposit.Tables("t_bank_deposit_row").Rows.Count > 0 Then
@@ -217,11 +217,11 @@ Namespace Servicios
                     ' Every detail row is scanned for each header and linked by comparing
                     ' doc_entry as text, so a header with no matching detail rows writes only the
                     ' header.
-                    For Each row2 As DataRow In deposit.Tables("t_bank_deposit_row").Rows
-                      Dim docEntryHh2 As String = CStr(row2.Item("doc_entry"))
-                      If docEntryHH = docEntryHh2 Then
+                    For Each detailRow As DataRow In deposit.Tables("t_bank_deposit_row").Rows
+                      Dim detailDocEntryHh As String = CStr(detailRow.Item("doc_entry"))
+                      If docEntryHH = detailDocEntryHh Then
 
-                        Me.Manager.ExecuteNonQuery(GetTDespositBankRowSlq(builder, row2, docPk, docEntryHH), intIdTransaccion)
+                        Me.Manager.ExecuteNonQuery(GetTDespositBankRowSlq(builder, detailRow, docPk, docEntryHH), intIdTransaccion)
 
                       End If
                     Next

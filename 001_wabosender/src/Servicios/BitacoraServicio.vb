@@ -280,8 +280,8 @@ Namespace Servicios
                     For Each row As DataRow In log.Tables("t_report").Rows
                         If Not ExisteElDocumento(row, intTransacion, "t_report") Then
                             Try
-                                Dim sqlPassword As String = GetSqlReportInsert(builder, row)
-                                Manager.ExecuteNonQuery(sqlPassword, intTransacion)
+                                Dim sqlReport As String = GetSqlReportInsert(builder, row)
+                                Manager.ExecuteNonQuery(sqlReport, intTransacion)
                             Catch ex As Exception
                                 'si el registro falla puede volverlo a intentar la siguiente sincronizacion
                             End Try

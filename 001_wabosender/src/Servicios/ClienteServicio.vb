@@ -73,15 +73,15 @@ Namespace Servicios
             If ds.Tables.Contains("t_address_x_customer") Then
                 ' The filter uses the id sent by the device. The new customer row itself keeps
                 ' that id, and only the related tables are rewritten.
-                Dim dr() As DataRow = ds.Tables("t_address_x_customer").Select("customer_id ='" + row("customer_id").ToString + "'")
-                For Each d As DataRow In dr
-                    d("customer_id") = customerNum
+                Dim relatedRows() As DataRow = ds.Tables("t_address_x_customer").Select("customer_id ='" + row("customer_id").ToString + "'")
+                For Each relatedRow As DataRow In relatedRows
+                    relatedRow("customer_id") = customerNum
                 Next
             End If
             If ds.Tables.Contains("t_contact_updates") Then
-                Dim dr() As DataRow = ds.Tables("t_contact_updates").Select("customer_id ='" + row("customer_id").ToString + "'")
-                For Each d As DataRow In dr
-                    d("customer_id") = customerNum
+                Dim relatedRows() As DataRow = ds.Tables("t_contact_updates").Select("customer_id ='" + row("customer_id").ToString + "'")
+                For Each relatedRow As DataRow In relatedRows
+                    relatedRow("customer_id") = customerNum
                 Next
             End If
             builder.Length = 0

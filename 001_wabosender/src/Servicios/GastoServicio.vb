@@ -141,15 +141,15 @@ Public Class GastoServicio
         Try
             If Not expenses.Tables("t_expenses") Is Nothing AndAlso expenses.Tables("t_expenses").Rows.Count > 0 Then
                 Try
-                    For Each dtr As DataRow In expenses.Tables("t_expenses").Rows
+                    For Each expenseRow As DataRow In expenses.Tables("t_expenses").Rows
                         Dim docEntry = Manager.GetSequenceValue("s_expenses")
-                        Manager.ExecuteNonQuery(GetSqlExpensesInsert(builder, dtr, routeId, docEntry), tranId)
+                        Manager.ExecuteNonQuery(GetSqlExpensesInsert(builder, expenseRow, routeId, docEntry), tranId)
 
-                        Dim drd As DataRow
-                        For Each drd In expenses.Tables("t_expenses_detail").Select(" doc_entry = " & dtr.Item("doc_entry"))
-                            Manager.ExecuteNonQuery(GetSqlExpenseDetInsert(builder, drd, docEntry), tranId)
-                        Next drd
-                    Next dtr
+                        Dim detailRow As DataRow
+                        For Each detailRow In expenses.Tables("t_expenses_detail").Select(" doc_entry = " & expenseRow.Item("doc_entry"))
+                            Manager.ExecuteNonQuery(GetSqlExpenseDetInsert(builder, detailRow, docEntry), tranId)
+                        Next detailRow
+                    Next expenseRow
                 Catch
                     Throw
                 End Try

@@ -10,7 +10,7 @@ Public Class SeguridadServicio : Inherits Common
     End Sub
     Public Event OcurrioUnError As Action(Of String)
 
-    Public Sub EnviarCodigosDeAutorizacion(ByVal surveyResult As DataSet, ByRef blnErrorInFile As Boolean)
+    Public Sub EnviarCodigosDeAutorizacion(ByVal codigosDeAutorizacion As DataSet, ByRef blnErrorInFile As Boolean)
         Dim trans As Integer
         Dim strSql As New Text.StringBuilder
         Try
@@ -21,21 +21,21 @@ Public Class SeguridadServicio : Inherits Common
             Exit Sub
         End Try
         Try
-            If Not surveyResult.Tables("T_AUTHORIZATION_CODES") Is Nothing _
-            AndAlso surveyResult.Tables("T_AUTHORIZATION_CODES").Rows.Count > 0 Then
+            If Not codigosDeAutorizacion.Tables("T_AUTHORIZATION_CODES") Is Nothing _
+            AndAlso codigosDeAutorizacion.Tables("T_AUTHORIZATION_CODES").Rows.Count > 0 Then
                 Try
-                    For Each dr As DataRow In surveyResult.Tables("T_AUTHORIZATION_CODES").Rows
+                    For Each dr As DataRow In codigosDeAutorizacion.Tables("T_AUTHORIZATION_CODES").Rows
                         Manager.ExecuteNonQuery(DarUpdateCodigoDeAutorizacion(strSql, dr), trans)
                     Next
                 Catch
                     Throw
                 End Try
             End If
-            RemoveDtFromDs(surveyResult, "T_AUTHORIZATION_CODES")
-            If surveyResult.Tables("t_presets").Select(" set_name = 'CodigosDeAutorizacion'").Length > 0 Then
-                surveyResult.Tables("t_presets").Select(" set_name = 'CodigosDeAutorizacion'")(0).Delete()
+            RemoveDtFromDs(codigosDeAutorizacion, "T_AUTHORIZATION_CODES")
+            If codigosDeAutorizacion.Tables("t_presets").Select(" set_name = 'CodigosDeAutorizacion'").Length > 0 Then
+                codigosDeAutorizacion.Tables("t_presets").Select(" set_name = 'CodigosDeAutorizacion'")(0).Delete()
             End If
-            If SaveTempFile(surveyResult) Then
+            If SaveTempFile(codigosDeAutorizacion) Then
                 Manager.Transaction.Commit(trans)
             Else
                 Manager.Transaction.Rollback(trans)
