@@ -615,7 +615,7 @@ Namespace Servicios
                                  ByVal strSaleEmployeId As String, ByVal strWarehouseId As String, _
                                  ByVal strLocationId As String, ByVal strArrSaleOrders As String, _
                                  ByVal intIdTransaccion As Integer)
-            Dim intStockReq As String = DirectCast(Manager, DBManager).GetSequenceValue("s_stock_req")
+            Dim intStockReq As String = Manager.GetSequenceValue("s_stock_req")
             Dim dbUser As String = Manager.GetUserDB(strSystemCompanyId, -1)
             Dim sQl As New System.Text.StringBuilder
             Dim blnEnc As Boolean = False
@@ -903,7 +903,7 @@ Namespace Servicios
             Dim _Dt As DataTable = Manager.GetDatatable(sQl.ToString(), True, "my_table", intIdTransaccion)
             Try
                 For Each dr As DataRow In _Dt.Rows
-                    Dim intStockReq As String = DirectCast(Manager, DBManager).GetSequenceValue("s_stock_req")
+                    Dim intStockReq As String = Manager.GetSequenceValue("s_stock_req")
                     sQl.Length = 0
                     sQl.Append("select ")
                     sQl.Append("a.ITEM_CODE item_id , ")
@@ -1140,7 +1140,7 @@ Namespace Servicios
         End Function
 
         Private Sub InsertarFirmaDePedido(ByVal row As DataRow, ByVal idTransaction As Integer, ByVal docEntry As String)
-            Dim command As New SqlCommand(" INSERT INTO t_signature (doc_entry, system_company_id, doc_num, series, serie_type, doc_type, object_type, img) VALUES(@doc_entry, @system_company_id, @doc_num, @series, @serie_type, @doc_type, @object_type, @img)", DirectCast(Manager, DBManager).ActiveConnection(idTransaction), DirectCast(Manager, DBManager).Transaction.DarTransaccion(idTransaction))
+            Dim command As New SqlCommand(" INSERT INTO t_signature (doc_entry, system_company_id, doc_num, series, serie_type, doc_type, object_type, img) VALUES(@doc_entry, @system_company_id, @doc_num, @series, @serie_type, @doc_type, @object_type, @img)", Manager.ActiveConnection(idTransaction), Manager.Transaction.DarTransaccion(idTransaction))
             Dim param_doc_entry As New SqlParameter("@doc_entry", SqlDbType.Decimal)
             Dim param_system_company_id As New SqlParameter("@system_company_id", DbType.String)
             Dim param_doc_num As New SqlParameter("@doc_num", DbType.Decimal)
@@ -1173,7 +1173,7 @@ Namespace Servicios
         End Sub
 
         Private Sub CambiarEstadoPedido(ByVal routeId As String, ByVal saleEmployeId As String, ByVal intIdTransaccion As Integer)
-            Dim where As QueryBuilder = DirectCast(Manager, DBManager).Query
+            Dim where As QueryBuilder = Manager.Query
 
             where.From("t_sale_order")
             where.Select("doc_entry")
@@ -1186,11 +1186,11 @@ Namespace Servicios
             where.Where("route_id", QueryBuilder.RelOps.Equals, routeId)
             where.Where("slp_code", QueryBuilder.RelOps.Equals, saleEmployeId)
 
-            Dim _Dt_SaleOrder As DataTable = DirectCast(Manager, DBManager).GetDatatable(intIdTransaccion)
+            Dim _Dt_SaleOrder As DataTable = Manager.GetDatatable(intIdTransaccion)
 
             Try
                 For Each dr As DataRow In _Dt_SaleOrder.Rows
-                    Dim update As QueryBuilder = DirectCast(Manager, DBManager).Query
+                    Dim update As QueryBuilder = Manager.Query
                     update.Update("esfa_status", "0")
 
                     update.From("t_sale_order ")
@@ -1200,7 +1200,7 @@ Namespace Servicios
                     update.Where("esfa_status", QueryBuilder.RelOps.Equals, CStr(dr("esfa_status")))
                     update.Where("route_id", QueryBuilder.RelOps.Equals, CStr(dr("route_id")))
                     update.Where("slp_code", QueryBuilder.RelOps.Equals, CStr(dr("slp_code")))
-                    DirectCast(Manager, DBManager).ExecuteNonQuery(intIdTransaccion)
+                    Manager.ExecuteNonQuery(intIdTransaccion)
                 Next
             Catch ex As Exception
 
@@ -1227,7 +1227,7 @@ Namespace Servicios
             Dim strSqlRegistro As String = ""
             Dim idTransaction As Integer
             Try
-                idTransaction = DirectCast(Manager, DBManager).Transaction.Begin()
+                idTransaction = Manager.Transaction.Begin()
             Catch ex As Exception
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(FileInfo.Name & " Error al sincronizar Pedidos: " & ex.Message)
@@ -1270,7 +1270,7 @@ Namespace Servicios
                         ' Si el pedido no existe en DB, creamos el Id generico para el insert, ingresamos los datos en el diccionario (BOdocument) 
                         If bln_Is_Document_Nuevo Then
 
-                            docEntry = DirectCast(Manager, DBManager).GetSequenceValue("s_sale_order")
+                            docEntry = Manager.GetSequenceValue("s_sale_order")
                             bDocument = New Document(docEntry, True)
                             sentencia = GetTSaleOrderSql(sQl, _row, routeId, docEntry, docEntryDB)
 
@@ -1453,15 +1453,15 @@ Namespace Servicios
 
 
                 If SaveTempFile(saleOrder) Then
-                    DirectCast(Manager, DBManager).Transaction.Commit(idTransaction)
+                    Manager.Transaction.Commit(idTransaction)
                 Else
-                    DirectCast(Manager, DBManager).Transaction.Rollback(idTransaction)
+                    Manager.Transaction.Rollback(idTransaction)
                     blnErrorInFile = True
                     RaiseEvent OcurrioUnError(FileInfo.Name & " Error al sincronizar Pedidos")
                 End If
 
             Catch e As Exception
-                DirectCast(Manager, DBManager).Transaction.Rollback(idTransaction)
+                Manager.Transaction.Rollback(idTransaction)
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(FileInfo.Name & " Error al sincronizar Pedidos: " & strSqlActual & " " & strErrorInRow & " " & e.Message)
                 Helper.RegistrarError(FileInfo.Name & " Error al sincronizar Pedidos en :" & strSqlRegistro & strErrorInRow, System.Reflection.MethodBase.GetCurrentMethod.Name, e, Manager)

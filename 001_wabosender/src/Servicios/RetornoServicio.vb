@@ -473,7 +473,7 @@ Namespace Servicios
             Try
                 ' If the transaction cannot be started there is nothing to roll back, so the
                 ' method returns at once.
-                trid = CType(Manager, Cytenor.Data.DBManager).Transaction.Begin()
+                trid = Manager.Transaction.Begin()
             Catch ex As Exception
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar Retornos: " & ex.Message)
@@ -490,7 +490,7 @@ Namespace Servicios
                             Dim originalEntry As String = CType(fila.Item("doc_entry"), String)
                             ' A new entry is drawn for every header row, including rows that are
                             ' skipped or already exist.
-                            Dim newEntryHeader As String = CType(Manager, Cytenor.Data.DBManager).GetSequenceValue("s_return")
+                            Dim newEntryHeader As String = Manager.GetSequenceValue("s_return")
                             doc = New DTO.Document(newEntryHeader, True)
                             ' Decided per row; when False the header and all its lines are left
                             ' out.
@@ -563,16 +563,16 @@ Namespace Servicios
                 ' The commit waits until the file is saved. If saving fails, the database work is
                 ' undone and the file keeps its data.
                 If SaveTempFile([set]) Then
-                    CType(Manager, Cytenor.Data.DBManager).Transaction.Commit(trid)
+                    Manager.Transaction.Commit(trid)
                 Else
-                    CType(Manager, Cytenor.Data.DBManager).Transaction.Rollback(trid)
+                    Manager.Transaction.Rollback(trid)
                     blnErrorInFile = True
                     RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar Retornos")
                 End If
             Catch ex As Exception
                 ' sql2Exec holds the last statement built. When the failure happened elsewhere, it
                 ' may be empty or belong to an earlier row.
-                CType(Manager, Cytenor.Data.DBManager).Transaction.Rollback(trid)
+                Manager.Transaction.Rollback(trid)
                 blnErrorInFile = True
                 RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar Retorno: " & sql2Exec & "... " & ex.Message)
             End Try
