@@ -615,7 +615,7 @@ Namespace Servicios
                                  ByVal strSaleEmployeId As String, ByVal strWarehouseId As String, _
                                  ByVal strLocationId As String, ByVal strArrSaleOrders As String, _
                                  ByVal intIdTransaccion As Integer)
-            Dim intStockReq As String = Manager.GetSequenceValue("s_stock_req")
+            Dim strStockReq As String = Manager.GetSequenceValue("s_stock_req")
             Dim dbUser As String = Manager.GetUserDB(strSystemCompanyId, -1)
             Dim sQl As New System.Text.StringBuilder
             Dim blnEnc As Boolean = False
@@ -647,7 +647,7 @@ Namespace Servicios
                 Dim i As Integer = 1
                 For j As Integer = 0 To dt.Rows.Count - 1
                     If i = 1 Then
-                        AgrergarEncabezadoMovimiento(sQl, dbUser, intStockReq, strRouteId, intIdTransaccion)
+                        AgrergarEncabezadoMovimiento(sQl, dbUser, strStockReq, strRouteId, intIdTransaccion)
                         blnEnc = True
                     End If
                     sQl.Length = 0
@@ -690,7 +690,7 @@ Namespace Servicios
                     sQl.Append("' , ")
                     sQl.Append("'MOVI'")
                     sQl.Append(" , ")
-                    sQl.Append(intStockReq)
+                    sQl.Append(strStockReq)
                     sQl.Append(" , ")
                     sQl.Append(i)
                     sQl.Append(" , ")
@@ -776,7 +776,7 @@ Namespace Servicios
                 For j As Integer = 0 To dt.Rows.Count - 1
                     If i = 1 Then
                         Dim dtmRouteDate As Date = Convert.ToDateTime(dt.Rows(j)("doc_date"))
-                        AgrergarEncabezadoMovimiento(sQl, dbUser, intStockReq, strRouteId, intIdTransaccion, dtmRouteDate)
+                        AgrergarEncabezadoMovimiento(sQl, dbUser, strStockReq, strRouteId, intIdTransaccion, dtmRouteDate)
                         blnEnc = True
                     End If
                     sQl.Length = 0
@@ -820,7 +820,7 @@ Namespace Servicios
                     sQl.Append("' , ")
                     sQl.Append("'MOVI'")
                     sQl.Append(" , ")
-                    sQl.Append(intStockReq)
+                    sQl.Append(strStockReq)
                     sQl.Append(" , ")
                     sQl.Append(i)
                     sQl.Append(" , ")
@@ -883,7 +883,7 @@ Namespace Servicios
                 sQl.Length = 0
                 sQl.Append(" Update T_SALE_ORDER ")
                 sQl.Append(" SET REF1 = '")
-                sQl.Append(intStockReq)
+                sQl.Append(strStockReq)
                 sQl.Append("' WHERE DOC_ENTRY IN (")
                 sQl.Append(strArrSaleOrders)
                 sQl.Append(") ")
@@ -903,7 +903,7 @@ Namespace Servicios
             Dim _Dt As DataTable = Manager.GetDatatable(sQl.ToString(), True, "my_table", intIdTransaccion)
             Try
                 For Each dr As DataRow In _Dt.Rows
-                    Dim intStockReq As String = Manager.GetSequenceValue("s_stock_req")
+                    Dim strStockReq As String = Manager.GetSequenceValue("s_stock_req")
                     sQl.Length = 0
                     sQl.Append("select ")
                     sQl.Append("a.ITEM_CODE item_id , ")
@@ -921,11 +921,11 @@ Namespace Servicios
                     sQl.Append(dr("series").ToString().Replace("'", "''"))
                     sQl.Append("'")
 
-                    Dim _Dt_j = Manager.GetDatatable(sQl.ToString(), True, "my_table", intIdTransaccion)
+                    Dim _Dt_Lineas = Manager.GetDatatable(sQl.ToString(), True, "my_table", intIdTransaccion)
 
-                    AgrergarEncabezadoMovimiento(sQl, intStockReq, strRouteId, CInt(dr("doc_num")), CStr(dr("series")), intIdTransaccion)
+                    AgrergarEncabezadoMovimiento(sQl, strStockReq, strRouteId, CInt(dr("doc_num")), CStr(dr("series")), intIdTransaccion)
                     Dim i As Integer = 1
-                    For j As Integer = 0 To _Dt_j.Rows.Count - 1
+                    For j As Integer = 0 To _Dt_Lineas.Rows.Count - 1
                         sQl.Length = 0
                         sQl.Append(" insert into ")
                         sQl.Append("t_movbodd (")
@@ -967,7 +967,7 @@ Namespace Servicios
                         sQl.Append("' , ")
                         sQl.Append("'I'")
                         sQl.Append(" , ")
-                        sQl.Append(intStockReq)
+                        sQl.Append(strStockReq)
                         sQl.Append(" , ")
                         sQl.Append(i)
                         sQl.Append(" , ")
@@ -1001,11 +1001,11 @@ Namespace Servicios
                         sQl.Append(" , ")
                         sQl.Append(" null")
                         sQl.Append(" , ")
-                        sQl.Append(FormatD(_Dt_j.Rows(j)("item_id"), Format.String, "NULL"))
+                        sQl.Append(FormatD(_Dt_Lineas.Rows(j)("item_id"), Format.String, "NULL"))
                         sQl.Append(" , ")
                         sQl.Append(" null")
                         sQl.Append(" , ")
-                        sQl.Append(FormatD(_Dt_j.Rows(j)("stock_um"), Format.String, "NULL"))
+                        sQl.Append(FormatD(_Dt_Lineas.Rows(j)("stock_um"), Format.String, "NULL"))
                         sQl.Append(" , ")
                         sQl.Append(" 'N'")
                         sQl.Append(" , ")
@@ -1017,7 +1017,7 @@ Namespace Servicios
                         sQl.Append(" , ")
                         sQl.Append(" null")
                         sQl.Append(" , ")
-                        sQl.Append(FormatD(_Dt_j.Rows(j)("max_quantity"), Format.Numeric, "NULL"))
+                        sQl.Append(FormatD(_Dt_Lineas.Rows(j)("max_quantity"), Format.Numeric, "NULL"))
                         sQl.Append(" , ")
                         sQl.Append(" null ")
                         sQl.Append(" )")
@@ -1219,7 +1219,7 @@ Namespace Servicios
                                    , <System.Runtime.InteropServices.Out()> ByRef blnErrorInFile As Boolean)
 
             Dim sQl As New System.Text.StringBuilder
-            Dim sDoupledIds As New System.Collections.Hashtable
+            Dim documentos As New System.Collections.Hashtable
             Dim strSqlActual As String = ""
             Dim resultados As New StringBuilder(" ")
 
@@ -1257,7 +1257,7 @@ Namespace Servicios
                     For Each _row As DataRow In saleOrder.Tables("t_sale_order").Rows
 
                         ' Transforma el document entry al actual en el dispositivo movil
-                        Dim docEntryDB As String = _row("doc_entry")
+                        Dim docEntryHh As String = _row("doc_entry")
 
                         Dim blnEsEjecutable As Boolean = SeEjecutaSql(esValidacion, _row, "T_SALE_ORDER", idTransaction)
 
@@ -1272,7 +1272,7 @@ Namespace Servicios
 
                             docEntry = Manager.GetSequenceValue("s_sale_order")
                             bDocument = New Document(docEntry, True)
-                            sentencia = GetTSaleOrderSql(sQl, _row, routeId, docEntry, docEntryDB)
+                            sentencia = GetTSaleOrderSql(sQl, _row, routeId, docEntry, docEntryHh)
 
                             'Se adiciona validación para el pedido nuevo del datafono, evitando que se publique el Id generico en el merge de las ESD.
                             Dim bln_Validate_Merge_Datafono As Boolean
@@ -1307,7 +1307,7 @@ Namespace Servicios
 
                         strSqlRegistro = sentencia
                         strSqlActual = sentencia
-                        sDoupledIds.Add(docEntryDB, bDocument)
+                        documentos.Add(docEntryHh, bDocument)
 
                         bDocument.SeEjecutaSql = blnEsEjecutable
 
@@ -1351,7 +1351,7 @@ Namespace Servicios
                     Dim bDocumentAux As Document
 
                     For Each _row As DataRow In saleOrder.Tables("t_sale_order_row").Rows
-                        bDocumentAux = DirectCast(sDoupledIds(CStr(_row("doc_entry"))), Document)
+                        bDocumentAux = DirectCast(documentos(CStr(_row("doc_entry"))), Document)
                         If bDocumentAux.BlnNew AndAlso (Not bDocumentAux.SaltarLineas) Then
                             sentencia = GetTSaleOrderRowSql(sQl, _row, bDocumentAux.StrNewEntry)
                             strSqlRegistro = sentencia
@@ -1388,16 +1388,16 @@ Namespace Servicios
                     ' que hacen parte de una campaña en la nueva tabla t_sale_ord_x_cond_group.
                     ' el id número 1 indica que la información pertence a un pedido cumplido
                     ' a partir de la acumulacion de cantidades
-                    Dim drRowR1CG As DataRow
+                    Dim drCondGroup As DataRow
 
                     Try
-                        For Each drRowR1CG In saleOrder.Tables("t_sale_order_row_x_t_condition_group").Rows
+                        For Each drCondGroup In saleOrder.Tables("t_sale_order_row_x_t_condition_group").Rows
 
-                            Dim bDocu As Document = DirectCast(sDoupledIds(CStr(drRowR1CG("doc_entry"))), Document)
+                            Dim bDocu As Document = DirectCast(documentos(CStr(drCondGroup("doc_entry"))), Document)
 
                             If bDocu.BlnNew AndAlso bDocu.SeEjecutaSql Then
 
-                                sentencia = GetTSaleOrdXCondGroupSql(sQl, drRowR1CG, bDocu.StrNewEntry)
+                                sentencia = GetTSaleOrdXCondGroupSql(sQl, drCondGroup, bDocu.StrNewEntry)
                                 strSqlActual = sentencia
                                 Manager.ExecuteNonQuery(sentencia, idTransaction)
 
@@ -1410,14 +1410,14 @@ Namespace Servicios
 
                     'Adicion registro firma t_signature
                     If saleOrder.Tables.Contains("t_signature") Then
-                        Dim drRowR2 As DataRow
+                        Dim drFirma As DataRow
                         Try
-                            For Each drRowR2 In saleOrder.Tables("t_signature").Rows
+                            For Each drFirma In saleOrder.Tables("t_signature").Rows
 
-                                Dim bDocu As Document = DirectCast(sDoupledIds(CStr(drRowR2("doc_entry"))), Document)
+                                Dim bDocu As Document = DirectCast(documentos(CStr(drFirma("doc_entry"))), Document)
 
                                 If bDocu.BlnNew AndAlso bDocu.SeEjecutaSql Then
-                                    InsertarFirmaDePedido(drRowR2, idTransaction, bDocu.StrNewEntry)
+                                    InsertarFirmaDePedido(drFirma, idTransaction, bDocu.StrNewEntry)
                                 End If
 
                             Next
@@ -1439,7 +1439,7 @@ Namespace Servicios
                     End If
                 End If
 
-                sDoupledIds.Clear()
+                documentos.Clear()
 
                 RemoveDtFromDs(saleOrder, "t_sale_order")
                 RemoveDtFromDs(saleOrder, "t_sale_order_row")
