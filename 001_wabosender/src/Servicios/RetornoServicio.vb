@@ -467,8 +467,8 @@ Namespace Servicios
         Public Sub EnviarDocumentosDeRetorno([set] As DataSet, routeId As String, esValidacion As Boolean, ByRef blnErrorInFile As Boolean)
             Dim trid As Integer
             Dim sb As New StringBuilder()
-            Dim ht As New Hashtable()
-            Dim title As New StringBuilder(" ")
+            Dim documentos As New Hashtable()
+            Dim enviados As New StringBuilder(" ")
             Dim sql2Exec As String = ""
             Try
                 ' If the transaction cannot be started there is nothing to roll back, so the
@@ -504,7 +504,7 @@ Namespace Servicios
                                     ' Collects the inserted numbers, each followed by a comma,
                                     ' e.g. " 101,102,". This is passed to the transfer check
                                     ' below.
-                                    title.Append(fila.Item("doc_num").ToString() & ",")
+                                    enviados.Append(fila.Item("doc_num").ToString() & ",")
                                 Else
                                     'Existe Actualiza
                                     doc.SeEjecutaSql = False
@@ -517,7 +517,7 @@ Namespace Servicios
                             ' Every header is registered, even when its SQL was skipped, so its
                             ' lines are skipped too. Two headers with the same doc_entry make
                             ' Hashtable.Add throw, and the whole file is rolled back.
-                            ht.Add(originalEntry, doc)
+                            documentos.Add(originalEntry, doc)
                         Next
                     End If
                 End If
@@ -529,7 +529,7 @@ Namespace Servicios
                             Dim originalEntry As String = CType(fila.Item("doc_entry"), String)
                             ' A line whose doc_entry has no header in this file gets Nothing here.
                             ' The next line then throws, and the whole file is rolled back.
-                            doc = ht(originalEntry)
+                            doc = documentos(originalEntry)
                             If doc.SeEjecutaSql = True Then
                                 sql2Exec = ObtenerSqlInsertParaDetalleRetornos(sb, fila, doc.StrNewEntry)
                                 Manager.ExecuteInsert(sql2Exec, trid)
@@ -543,12 +543,12 @@ Namespace Servicios
                     ' At least one t_route row must exist, or this throws.
                     Dim dt = [set].Tables("t_return_list")
                     If dt.Rows.Count > 0 Then
-                        ComprobarTrasladoDeDocumentos(dt.Rows, "T_RETURN", [set].Tables("t_route").Rows(0)("route_id").ToString(), trid, title)
+                        ComprobarTrasladoDeDocumentos(dt.Rows, "T_RETURN", [set].Tables("t_route").Rows(0)("route_id").ToString(), trid, enviados)
                     End If
                 End If
                 'Finaliza traslado de documentos
 
-                ht.Clear()
+                documentos.Clear()
 
                 ' Processed tables are removed after the inserts and before saving, so the saved
                 ' file no longer holds them.
