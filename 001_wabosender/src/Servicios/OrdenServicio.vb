@@ -1312,15 +1312,13 @@ Namespace Servicios
                         bDocument.SeEjecutaSql = blnEsEjecutable
 
                         If bDocument.SeEjecutaSql Then
-                            Dim bln_existe_elDocumento As Boolean = (Not ExisteElDocumento(_row, idTransaction, "T_SALE_ORDER"))
-                            If bln_existe_elDocumento Then
+                            If Not ExisteElDocumento(_row, idTransaction, "T_SALE_ORDER") Then
 
                                 'SolucionGLPI7626 ''SINCRONIZACION RUTAS CONSOLIDADO'
                                 Try
                                     Manager.ExecuteInsert(sentencia, idTransaction)
                                 Catch ex As Exception
-                                    Dim existeElDocumento As Boolean = Me.ExisteElDocumento(_row, idTransaction, "T_SALE_ORDER")
-                                    If existeElDocumento Then
+                                    If ExisteElDocumento(_row, idTransaction, "T_SALE_ORDER") Then
                                         bDocument.SeEjecutaSql = False
                                     Else
                                         Throw

@@ -390,8 +390,7 @@ Namespace Servicios
                     ' The lookup runs inside the same transaction, so headers inserted earlier in
                     ' this file are found.
                     Dim otable = Manager.GetDatatable(sb.ToString, True, "my_table", idTransaccion)
-                    Dim existeDoc = otable.Rows.Count > 0
-                    If existeDoc Then
+                    If otable.Rows.Count > 0 Then
                         sb.Length = 0
                         sb.Append("update t_return set ")
                         sb.Append("doc_status = 'C' ")
@@ -420,8 +419,7 @@ Namespace Servicios
                     sb.Append(row("series").ToString().Trim().Replace("'", "''"))
                     sb.Append("' ")
                     Dim otable = Manager.GetDatatable(sb.ToString, True, "my_table", idTransaccion)
-                    Dim existeDoc = otable.Rows.Count > 0
-                    If existeDoc Then
+                    If otable.Rows.Count > 0 Then
                         sb.Length = 0
                         sb.Append("update t_return set ")
                         sb.Append("doc_status = 'C' ")
