@@ -1321,7 +1321,7 @@ Namespace Servicios
           ''' ever set to True here, never to False, so the caller must reset it before calling.
           ''' </summary>
           Public Sub SendInvoices(ByVal invoice As DataSet, ByVal routeId As String, ByVal esValidacion As Boolean, <System.Runtime.InteropServices.Out()> ByRef blnErrorInFile As Boolean)
-               Dim sbDocEntries As New System.Text.StringBuilder
+               Dim sbSql As New System.Text.StringBuilder
                Dim itemList As New Hashtable
 
                Dim sbDocumentosTrasladados As System.Text.StringBuilder = New System.Text.StringBuilder(" ")
@@ -1377,7 +1377,7 @@ Namespace Servicios
                                         ' example " 101,102," is passed to
                                         ' ComprobarTrasladoDeDocumentos with t_credit_note_list.
                                         sbDocPendientePorTrasladar.Append(dr("doc_num").ToString & ",")
-                                        Manager.ExecuteNonQuery(GetTCreditNoteSql(sbDocEntries, dr, routeId, docEntry, docEntryHH, tieneNit, invoice.Tables("t_credit_note")), intIdTransaccion)
+                                        Manager.ExecuteNonQuery(GetTCreditNoteSql(sbSql, dr, routeId, docEntry, docEntryHH, tieneNit, invoice.Tables("t_credit_note")), intIdTransaccion)
                                    End If
                               Next
 
@@ -1389,7 +1389,7 @@ Namespace Servicios
                                    ' line throws, and the whole file rolls back.
                                    document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
                                    If (document.SeEjecutaSql) Then
-                                        Manager.ExecuteNonQuery(GetTCreditNoteRowSql(sbDocEntries, dr, document.StrNewEntry), intIdTransaccion)
+                                        Manager.ExecuteNonQuery(GetTCreditNoteRowSql(sbSql, dr, document.StrNewEntry), intIdTransaccion)
                                    End If
                               Next
 
@@ -1406,7 +1406,7 @@ Namespace Servicios
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql Then
                                              Dim noExisteDocumento As Boolean = Not ExisteFEL(dr, intIdTransaccion)
                                              If noExisteDocumento Then
-                                                  sql = GetTFelRowSql(sbDocEntries, dr, document.StrNewEntry)
+                                                  sql = GetTFelRowSql(sbSql, dr, document.StrNewEntry)
                                                   Manager.ExecuteNonQuery(sql, intIdTransaccion)
                                              Else
                                                   sql = GetTFELUpdate(dr, routeId, intIdTransaccion)
@@ -1459,7 +1459,7 @@ Namespace Servicios
                                         Dim noExisteDocumento As Boolean = Not ExisteElDocumento(dr, intIdTransaccion, "t_invoice")
                                         If noExisteDocumento Then
                                              Try
-                                                  sql = GetTInvoiceSql(sbDocEntries, dr, routeId, docEntry, docEntryHH, tieneNit, invoice.Tables("t_invoice"))
+                                                  sql = GetTInvoiceSql(sbSql, dr, routeId, docEntry, docEntryHH, tieneNit, invoice.Tables("t_invoice"))
                                                   Manager.ExecuteNonQuery(sql, intIdTransaccion)
                                              Catch ex As Exception
                                                   ' After a failed insert the invoice is looked up
@@ -1514,7 +1514,7 @@ Namespace Servicios
                                    ' invoices that already exist.
                                    document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
                                    If (document.SeEjecutaSql) AndAlso Not document.SaltarLineas Then
-                                        Manager.ExecuteNonQuery(GetTInvoiceRowSql(sbDocEntries, dr, document.StrNewEntry), intIdTransaccion)
+                                        Manager.ExecuteNonQuery(GetTInvoiceRowSql(sbSql, dr, document.StrNewEntry), intIdTransaccion)
                                    End If
                               Next
 
@@ -1528,7 +1528,7 @@ Namespace Servicios
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql Then
                                              Dim noExisteDocumento As Boolean = Not ExisteFEL(dr, intIdTransaccion)
                                              If noExisteDocumento Then
-                                                  sql = GetTFelRowSql(sbDocEntries, dr, document.StrNewEntry)
+                                                  sql = GetTFelRowSql(sbSql, dr, document.StrNewEntry)
                                                   Manager.ExecuteNonQuery(sql, intIdTransaccion)
                                              Else
                                                   sql = GetTFELUpdate(dr, routeId, intIdTransaccion)
@@ -1642,7 +1642,7 @@ Namespace Servicios
                                         For Each dr In invoice.Tables("t_invoice_row_x_t_condition_group").Rows
                                              document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
                                              If (document.SeEjecutaSql) AndAlso Not document.SaltarLineas Then
-                                                  Manager.ExecuteNonQuery(GetTInvoiceXCondGroupSql(sbDocEntries, dr, document.StrNewEntry), intIdTransaccion)
+                                                  Manager.ExecuteNonQuery(GetTInvoiceXCondGroupSql(sbSql, dr, document.StrNewEntry), intIdTransaccion)
                                              End If
                                         Next
                                    Catch
