@@ -1322,7 +1322,7 @@ Namespace Servicios
           ''' </summary>
           Public Sub SendInvoices(ByVal invoice As DataSet, ByVal routeId As String, ByVal esValidacion As Boolean, <System.Runtime.InteropServices.Out()> ByRef blnErrorInFile As Boolean)
                Dim sbSql As New System.Text.StringBuilder
-               Dim itemList As New Hashtable
+               Dim htDocumentos As New Hashtable
 
                Dim sbDocumentosTrasladados As System.Text.StringBuilder = New System.Text.StringBuilder(" ")
                Dim sbDocPendientePorTrasladar As System.Text.StringBuilder = New System.Text.StringBuilder(" ")
@@ -1367,7 +1367,7 @@ Namespace Servicios
                                    ' throws ArgumentException on a repeated key, so two headers
                                    ' with the same handheld doc_entry in one file make the whole
                                    ' file roll back.
-                                   itemList.Add(docEntryHH, document)
+                                   htDocumentos.Add(docEntryHH, document)
                                    ' SeEjecutaSql decides per header. False drops the header and
                                    ' every row tied to it in this file.
                                    document.SeEjecutaSql = SeEjecutaSql(esValidacion, dr, "t_credit_note", intIdTransaccion)
@@ -1387,7 +1387,7 @@ Namespace Servicios
                                    ' Every credit-note line must belong to a header in this file.
                                    ' An unknown doc_entry makes the cast return Nothing, the next
                                    ' line throws, and the whole file rolls back.
-                                   document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
+                                   document = DirectCast(htDocumentos.Item(CStr(dr("doc_entry"))), DTO.Document)
                                    If (document.SeEjecutaSql) Then
                                         Manager.ExecuteNonQuery(GetTCreditNoteRowSql(sbSql, dr, document.StrNewEntry), intIdTransaccion)
                                    End If
@@ -1396,11 +1396,11 @@ Namespace Servicios
                               'FEL
                               active_table = "t_fel_nc"
                               ' Both passes read the same t_fel table. This pass only finds
-                              ' doc_entries in the credit-note itemList, so rows that belong to
+                              ' doc_entries in the credit-note htDocumentos, so rows that belong to
                               ' invoices resolve to Nothing and are passed over here.
                               If invoice.Tables.Contains("t_fel") Then
                                    For Each dr In invoice.Tables("t_fel").Rows
-                                        document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
+                                        document = DirectCast(htDocumentos.Item(CStr(dr("doc_entry"))), DTO.Document)
                                         ' Unlike the line loops, a FEL row without a matching
                                         ' header is ignored rather than failing the file.
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql Then
@@ -1422,7 +1422,7 @@ Namespace Servicios
                          ' a credit note and an invoice sharing a handheld doc_entry would make
                          ' Add throw, and invoice child rows could resolve to the credit note's
                          ' new entry.
-                         itemList.Clear()
+                         htDocumentos.Clear()
                     End If
 
 
@@ -1453,7 +1453,7 @@ Namespace Servicios
                                    document.SerieId = dr("SERIES").ToString
                                    document.SysteCompanyId = dr("SYSTEM_COMPANY_ID").ToString
                                    Dim docEntryHH As String = dr("doc_entry")
-                                   itemList.Add(docEntryHH, document)
+                                   htDocumentos.Add(docEntryHH, document)
                                    document.SeEjecutaSql = SeEjecutaSql(esValidacion, dr, "t_invoice", intIdTransaccion)
                                    If document.SeEjecutaSql Then
                                         Dim noExisteDocumento As Boolean = Not ExisteElDocumento(dr, intIdTransaccion, "t_invoice")
@@ -1508,11 +1508,11 @@ Namespace Servicios
                               Next
                               active_table = "t_invoice_row"
                               For Each dr In invoice.Tables("t_invoice_row").Rows
-                                   ' As with credit notes, a line whose header is not in itemList
+                                   ' As with credit notes, a line whose header is not in htDocumentos
                                    ' leaves document as Nothing, and the next line throws. Lines
                                    ' are skipped for headers that SeEjecutaSql declined and for
                                    ' invoices that already exist.
-                                   document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
+                                   document = DirectCast(htDocumentos.Item(CStr(dr("doc_entry"))), DTO.Document)
                                    If (document.SeEjecutaSql) AndAlso Not document.SaltarLineas Then
                                         Manager.ExecuteNonQuery(GetTInvoiceRowSql(sbSql, dr, document.StrNewEntry), intIdTransaccion)
                                    End If
@@ -1521,10 +1521,10 @@ Namespace Servicios
                               'FEL
                               active_table = "t_fel"
                               ' Same handling as the credit-note FEL pass, now against the invoice
-                              ' itemList. FEL rows for credit notes resolve to Nothing here.
+                              ' htDocumentos. FEL rows for credit notes resolve to Nothing here.
                               If invoice.Tables.Contains("t_fel") Then
                                    For Each dr In invoice.Tables("t_fel").Rows
-                                        document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
+                                        document = DirectCast(htDocumentos.Item(CStr(dr("doc_entry"))), DTO.Document)
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql Then
                                              Dim noExisteDocumento As Boolean = Not ExisteFEL(dr, intIdTransaccion)
                                              If noExisteDocumento Then
@@ -1547,7 +1547,7 @@ Namespace Servicios
                               If invoice.Tables.Contains("T_INV_SERIE_X_ROW") Then
                                    Try
                                         For Each drInvSerieXRow As DataRow In invoice.Tables("T_INV_SERIE_X_ROW").Rows
-                                             document = DirectCast(itemList.Item(CStr(drInvSerieXRow("doc_entry"))), DTO.Document)
+                                             document = DirectCast(htDocumentos.Item(CStr(drInvSerieXRow("doc_entry"))), DTO.Document)
                                              If document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                                   With Manager.Query
                                                        .Insert("doc_entry", document.StrNewEntry)
@@ -1569,7 +1569,7 @@ Namespace Servicios
                               If invoice.Tables.Contains("T_INV_LOTS_X_ROW") Then
                                    Try
                                         For Each drInvLotsXRow As DataRow In invoice.Tables("T_INV_LOTS_X_ROW").Rows
-                                             document = DirectCast(itemList.Item(CStr(drInvLotsXRow("doc_entry"))), DTO.Document)
+                                             document = DirectCast(htDocumentos.Item(CStr(drInvLotsXRow("doc_entry"))), DTO.Document)
                                              If document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                                   With Manager.Query
                                                        .Insert("doc_entry", document.StrNewEntry)
@@ -1606,7 +1606,7 @@ Namespace Servicios
                               If invoice.Tables.Contains("T_EPIN_TRANSACTION") Then
                                    Try
                                         For Each drEpinTr As DataRow In invoice.Tables("T_EPIN_TRANSACTION").Rows
-                                             document = DirectCast(itemList.Item(CStr(drEpinTr("doc_entry"))), DTO.Document)
+                                             document = DirectCast(htDocumentos.Item(CStr(drEpinTr("doc_entry"))), DTO.Document)
                                              If document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                                   With Manager.Query
                                                        .Insert("DOC_ENTRY", document.StrNewEntry)
@@ -1640,7 +1640,7 @@ Namespace Servicios
                               If Not (invoice.Tables("t_invoice_row_x_t_condition_group")) Is Nothing Then
                                    Try
                                         For Each dr In invoice.Tables("t_invoice_row_x_t_condition_group").Rows
-                                             document = DirectCast(itemList.Item(CStr(dr("doc_entry"))), DTO.Document)
+                                             document = DirectCast(htDocumentos.Item(CStr(dr("doc_entry"))), DTO.Document)
                                              If (document.SeEjecutaSql) AndAlso Not document.SaltarLineas Then
                                                   Manager.ExecuteNonQuery(GetTInvoiceXCondGroupSql(sbSql, dr, document.StrNewEntry), intIdTransaccion)
                                              End If
@@ -1660,12 +1660,12 @@ Namespace Servicios
                                         ' values are copied into an array for each measurement
                                         ' row. The array is searched by DocNum, SerieId and
                                         ' SysteCompanyId, which only the invoice pass sets. With
-                                        ' no documents, itemList.Count - 1 is -1 and VB declares
+                                        ' no documents, htDocumentos.Count - 1 is -1 and VB declares
                                         ' an empty array, so nothing is found and nothing is
                                         ' written. The work grows with measurement rows times
                                         ' documents.
-                                        Dim documentos(itemList.Count - 1) As DTO.Document
-                                        itemList.Values.CopyTo(documentos, 0)
+                                        Dim documentos(htDocumentos.Count - 1) As DTO.Document
+                                        htDocumentos.Values.CopyTo(documentos, 0)
                                         ' The three comparisons are exact, case-sensitive string
                                         ' matches against values taken with ToString from the
                                         ' header rows.
@@ -1679,7 +1679,7 @@ Namespace Servicios
                                    Next
                               End If
                          End If
-                         itemList.Clear()
+                         htDocumentos.Clear()
                     End If
 
                     active_table = "t_invoice_list"
