@@ -22,7 +22,7 @@ Namespace Servicios
           ''' Builds the t_credit_note insert. docEntry is the new back-office entry, and docEntryHh
           ''' is the handheld entry kept in doc_entry_hh. Both are written unquoted.
           ''' </summary>
-          Private Function GetTCreditNoteSql(ByVal builder As System.Text.StringBuilder, ByVal row As DataRow, ByVal routeId As String, ByVal docEntry As String, ByVal docEntryHh As String, ByVal tieneNit As Boolean, ByVal facturas As DataTable) As String
+          Private Function GetTCreditNoteSql(ByVal builder As System.Text.StringBuilder, ByVal row As DataRow, ByVal routeId As String, ByVal docEntry As String, ByVal docEntryHh As String, ByVal tieneNit As Boolean, ByVal notas As DataTable) As String
                Dim timesPrinted As String = System.Configuration.ConfigurationManager.AppSettings("times_printed")
 
                ' The same builder is passed to every statement builder in SendInvoices. Each one
@@ -90,7 +90,7 @@ Namespace Servicios
                If tieneNit Then
                     builder.Append(", NIT")
                End If
-               If facturas.Columns.Contains("id_type") Then
+               If notas.Columns.Contains("id_type") Then
                     builder.Append(", id_type")
                End If
                builder.Append("  ,base_doc_num ")
@@ -215,7 +215,7 @@ Namespace Servicios
                     ' so both name the same column.
                     builder.Append(FormatD(row("nit"), Util.Common.Format.String, "'C.F.'"))
                End If
-               If facturas.Columns.Contains("id_type") Then
+               If notas.Columns.Contains("id_type") Then
                     builder.Append(",")
                     builder.Append(FormatD(row("id_type"), Util.Common.Format.String, "NULL"))
                End If
@@ -1428,11 +1428,11 @@ Namespace Servicios
 
                     active_table = "t_credit_note_list"
                     If invoice.Tables.Contains("t_credit_note_list") Then
-                         Dim t_facturas As DataTable = invoice.Tables("t_credit_note_list")
-                         If t_facturas.Rows.Count > 0 Then
+                         Dim t_notas As DataTable = invoice.Tables("t_credit_note_list")
+                         If t_notas.Rows.Count > 0 Then
                               ' t_route must have at least one row whenever the list table has
                               ' rows. Rows(0) throws IndexOutOfRangeException on an empty table.
-                              ComprobarTrasladoDeDocumentos(t_facturas.Rows, "T_CREDIT_NOTE", invoice.Tables("t_route").Rows(0)("route_id").ToString, intIdTransaccion, sbDocPendientePorTrasladar)
+                              ComprobarTrasladoDeDocumentos(t_notas.Rows, "T_CREDIT_NOTE", invoice.Tables("t_route").Rows(0)("route_id").ToString, intIdTransaccion, sbDocPendientePorTrasladar)
                          End If
                     End If
 
