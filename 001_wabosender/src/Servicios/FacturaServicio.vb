@@ -1404,8 +1404,8 @@ Namespace Servicios
                                         ' Unlike the line loops, a FEL row without a matching
                                         ' header is ignored rather than failing the file.
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql Then
-                                             Dim noExisteDocumento As Boolean = Not ExisteFEL(dr, intIdTransaccion)
-                                             If noExisteDocumento Then
+                                             Dim noExisteFel As Boolean = Not ExisteFEL(dr, intIdTransaccion)
+                                             If noExisteFel Then
                                                   sql = GetTFelRowSql(sbSql, dr, document.StrNewEntry)
                                                   Manager.ExecuteNonQuery(sql, intIdTransaccion)
                                              Else
@@ -1526,8 +1526,8 @@ Namespace Servicios
                                    For Each dr In invoice.Tables("t_fel").Rows
                                         document = DirectCast(htDocumentos.Item(CStr(dr("doc_entry"))), DTO.Document)
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql Then
-                                             Dim noExisteDocumento As Boolean = Not ExisteFEL(dr, intIdTransaccion)
-                                             If noExisteDocumento Then
+                                             Dim noExisteFel As Boolean = Not ExisteFEL(dr, intIdTransaccion)
+                                             If noExisteFel Then
                                                   sql = GetTFelRowSql(sbSql, dr, document.StrNewEntry)
                                                   Manager.ExecuteNonQuery(sql, intIdTransaccion)
                                              Else
