@@ -1655,7 +1655,7 @@ Namespace Servicios
                                    For Each dr In invoice.Tables("t_historical_measurement").Rows
                                         Dim docNum = dr("DOC_NUM").ToString,
                                             series = dr("SERIES").ToString,
-                                            contractComp = dr("SYSTEM_COMPANY_ID").ToString
+                                            companyId = dr("SYSTEM_COMPANY_ID").ToString
                                         ' Hashtable has no lookup by document number, so its
                                         ' values are copied into an array for each measurement
                                         ' row. The array is searched by DocNum, SerieId and
@@ -1669,10 +1669,10 @@ Namespace Servicios
                                         ' The three comparisons are exact, case-sensitive string
                                         ' matches against values taken with ToString from the
                                         ' header rows.
-                                        document = (From doc1 In documentos.ToList
-                                                    Where doc1.DocNum = docNum And
-                                                            doc1.SerieId = series And
-                                                            doc1.SysteCompanyId = contractComp).Select(Function(dc) dc).FirstOrDefault
+                                        document = (From doc In documentos.ToList
+                                                    Where doc.DocNum = docNum And
+                                                            doc.SerieId = series And
+                                                            doc.SysteCompanyId = companyId).Select(Function(dc) dc).FirstOrDefault
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                              GenerarInsertHistoricoProp(dr, intIdTransaccion)
                                         End If
