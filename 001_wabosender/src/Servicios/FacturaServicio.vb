@@ -1669,10 +1669,10 @@ Namespace Servicios
                                         ' The three comparisons are exact, case-sensitive string
                                         ' matches against values taken with ToString from the
                                         ' header rows.
-                                        document = (From doc In documentos.ToList
+                                        document = (From doc In documentos
                                                     Where doc.DocNum = docNum And
                                                             doc.SerieId = series And
-                                                            doc.SysteCompanyId = companyId).Select(Function(dc) dc).FirstOrDefault
+                                                            doc.SysteCompanyId = companyId).FirstOrDefault
                                         If document IsNot Nothing AndAlso document.SeEjecutaSql AndAlso Not document.SaltarLineas Then
                                              GenerarInsertHistoricoProp(dr, intIdTransaccion)
                                         End If
