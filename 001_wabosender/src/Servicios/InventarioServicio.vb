@@ -237,11 +237,11 @@ Namespace Servicios
 
                         'INSERTS
                         Try
-                            For Each rowInvTask1 As DataRow In invTsk.Tables("t_inventory_list").Rows
+                            For Each rowInvList As DataRow In invTsk.Tables("t_inventory_list").Rows
                                 Try
                                     Dim invListDocEntry As String = Manager.GetSequenceValue("s_inventory_list")
-                                    Dim invListDocEntryHh As String = ToNumericLiteral(rowInvTask1("doc_entry"))
-                                    sql = GetTInventoryListSql(sb, rowInvTask1, invListDocEntry, invListDocEntryHh)
+                                    Dim invListDocEntryHh As String = ToNumericLiteral(rowInvList("doc_entry"))
+                                    sql = GetTInventoryListSql(sb, rowInvList, invListDocEntry, invListDocEntryHh)
                                     Manager.ExecuteNonQuery(sql, tran)
 
                                     Dim rowInvDetail As DataRow
@@ -352,11 +352,11 @@ Namespace Servicios
                     If invPromo.Tables("t_inventory_promotional").Rows.Count > 0 Then
                         Try
 
-                            For Each rowTmp As DataRow In invPromo.Tables("t_inventory_promotional").Rows
+                            For Each rowInvPromo As DataRow In invPromo.Tables("t_inventory_promotional").Rows
                                 Dim docEntry = Manager.GetSequenceValue("s_inventory_promotional")  'Obteniendo correlativo
-                                Dim docEntryHh As String = ToNumericLiteral(rowTmp("doc_entry"))
+                                Dim docEntryHh As String = ToNumericLiteral(rowInvPromo("doc_entry"))
 
-                                Manager.ExecuteNonQuery(GetTIventoryPromoSql(sb, rowTmp, docEntry, docEntryHh), tran) 'Cabecera
+                                Manager.ExecuteNonQuery(GetTIventoryPromoSql(sb, rowInvPromo, docEntry, docEntryHh), tran) 'Cabecera
 
                                 For Each invPromoDetail As DataRow In invPromo.Tables("t_inventory_promotional_detail").Select(" doc_entry =" & docEntryHh)
                                     Manager.ExecuteNonQuery(GetTInventoryPromoDetSql(sb, docEntry, invPromoDetail), tran)
@@ -877,17 +877,17 @@ Namespace Servicios
                         'CABECERA
                         For Each rowcustConsignment As DataRow In invXCust.Tables("t_customer_consignment").Rows
 
-                            Dim doEntry = Manager.GetSequenceValue("s_customer_consignment")  'Obteniendo correlativo
+                            Dim docEntry = Manager.GetSequenceValue("s_customer_consignment")  'Obteniendo correlativo
 
                             'DOCUMENTO POR ENVIAR
-                            sqlDoc = New DTO.Document(doEntry, True)
+                            sqlDoc = New DTO.Document(docEntry, True)
                             Dim docEntryHh As String = rowcustConsignment("doc_entry")
                             shareDocs.Add(docEntryHh, sqlDoc)
                             sqlDoc.SeEjecutaSql = SeEjecutaSql(False, rowcustConsignment, "t_customer_consignment", tran)
 
                             'REVISANDO SI HAY QUE EJECUTAR ALGUNA LINEA
                             If sqlDoc.SeEjecutaSql Then
-                                sql = GetCustomerConsignmentSql(sb, rowcustConsignment, routeId, doEntry)
+                                sql = GetCustomerConsignmentSql(sb, rowcustConsignment, routeId, docEntry)
 
                                 Manager.ExecuteNonQuery(sql, tran)
                             End If
