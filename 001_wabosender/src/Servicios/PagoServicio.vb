@@ -580,7 +580,7 @@ Namespace Servicios
             Dim map As Hashtable = New Hashtable()
 
             Dim query As String = ""
-            Dim doc_entry As String
+            Dim docEntry As String
             Dim dtPagosMmt As DataTable = Nothing
             Dim t_internal_rec As DataTable
             Try
@@ -603,15 +603,15 @@ Namespace Servicios
 
                     t_internal_rec = payment.Tables("t_payment").Copy
                     Try
-                        For Each r As DataRow In payment.Tables("t_payment").Rows
+                        For Each row As DataRow In payment.Tables("t_payment").Rows
                             ' Each payment takes its own value from s_payment, so this query runs
                             ' once per row.
-                            doc_entry = Manager.GetSequenceValue("s_payment")
-                            Dim docEntryHh As String = CStr(r.Item("doc_entry"))
-                            Manager.ExecuteNonQuery(Me.GetTPaymentSql(builder, r, doc_entry, docEntryHh, routeId, dtPagosMmt), trans)
+                            docEntry = Manager.GetSequenceValue("s_payment")
+                            Dim docEntryHh As String = CStr(row.Item("doc_entry"))
+                            Manager.ExecuteNonQuery(Me.GetTPaymentSql(builder, row, docEntry, docEntryHh, routeId, dtPagosMmt), trans)
                             ' The map is filled only after the insert call returns, so it only
                             ' holds payments that reached the database.
-                            map.Add(docEntryHh, doc_entry)
+                            map.Add(docEntryHh, docEntry)
                         Next
                     Catch ex As Exception
                         Throw
