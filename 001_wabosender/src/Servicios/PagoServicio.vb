@@ -582,7 +582,6 @@ Namespace Servicios
             Dim query As String = ""
             Dim docEntry As String
             Dim dtPagosMmt As DataTable = Nothing
-            Dim t_internal_rec As DataTable
             Try
                 ' If no transaction can be opened, nothing is written and the file is not saved.
                 trans = Manager.Transaction.Begin()
@@ -601,7 +600,6 @@ Namespace Servicios
                 ' and the save below run either way.
                 If (payment.Tables("t_payment") IsNot Nothing AndAlso payment.Tables("t_payment").Rows.Count > 0) Then
 
-                    t_internal_rec = payment.Tables("t_payment").Copy
                     Try
                         For Each row As DataRow In payment.Tables("t_payment").Rows
                             ' Each payment takes its own value from s_payment, so this query runs
