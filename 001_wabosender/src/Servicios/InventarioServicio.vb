@@ -681,7 +681,7 @@ Namespace Servicios
         End Function
 
         Private Function GetTCustomerPOPSql(ByVal builder As System.Text.StringBuilder, ByVal row As DataRow, ByVal tran As Integer) As String
-            If Not String.IsNullOrEmpty(System.Configuration.ConfigurationManager.AppSettings("stodbase")) AndAlso Not System.Configuration.ConfigurationManager.AppSettings("stodbase").Equals("") Then
+            If Not String.IsNullOrEmpty(System.Configuration.ConfigurationManager.AppSettings("stodbase")) Then
                 builder.Length = 0
                 builder.Append("INSERT INTO t_customer_pop ")
                 builder.Append("( ")
