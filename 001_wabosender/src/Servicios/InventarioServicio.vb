@@ -91,7 +91,7 @@ Namespace Servicios
         End Function
 
         Private Function GetTInventoryListDetailSql(ByVal builder As System.Text.StringBuilder,
-                                                 ByVal docEntry As String, ByVal row As DataRow)
+                                                 ByVal docEntry As String, ByVal row As DataRow) As String
             builder.Length = 0
             builder.Append("insert into t_inventory_list_detail (")
             builder.Append(" system_company_id" &               '1
@@ -192,7 +192,7 @@ Namespace Servicios
         End Function
 
         Private Function GetTInvTaskSerieXRowSql(ByVal builder As System.Text.StringBuilder,
-                                                 ByVal docEntry As String, ByVal row As DataRow)
+                                                 ByVal docEntry As String, ByVal row As DataRow) As String
             builder.Length = 0
             builder.Append("insert into T_INVTASK_SERIE_X_ROW (")
             builder.Append(" doc_entry" &           '1
