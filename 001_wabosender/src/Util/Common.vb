@@ -116,15 +116,15 @@ Namespace Util
             Select Case formato
                 Case Format.Date
                     dato = ObtenerFecha(dato)
-                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatDate(dato)
+                    Return Manager.Formatter.FormatDate(dato)
                 Case Format.Time
-                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatTime(dato)
+                    Return Manager.Formatter.FormatTime(dato)
                 Case Format.Numeric
-                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatNumeric(dato)
+                    Return Manager.Formatter.FormatNumeric(dato)
                 Case Format.String
-                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatString(dato)
+                    Return Manager.Formatter.FormatString(dato)
                 Case Format.ByteArray
-                    Return CType(Manager, Cytenor.Data.DBManager).Formatter.FormatByteArray(dato)
+                    Return Manager.Formatter.FormatByteArray(dato)
             End Select
 
             ' Reached only for a formato outside the five enum members.
@@ -202,7 +202,7 @@ Namespace Util
         ''' repeat, but any change in the list counts as a new incidence.
         ''' </summary>
         Private Function SeReportóEsteIncidente(ByVal tabla As String, ByVal resultado As String, ByVal descripcion As String, ByVal empresa As String, ByVal ruta As String, ByVal idTrasaccion As Integer) As Boolean
-            With CType(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .Select("ROUTE_ID")
                 .Where("SYSTEM_COMPANY_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, empresa)
                 .Where("ROUTE_ID", Cytenor.Data.QueryBuilder.RelOps.Equals, ruta)
@@ -211,16 +211,16 @@ Namespace Util
                 .Where("MESSAGE", Cytenor.Data.QueryBuilder.RelOps.Equals, descripcion)
                 .From("T_VALIDATE_DOCS_RESULT")
             End With
-            Dim dt As DataTable = CType(Manager, Cytenor.Data.DBManager).GetDatatable(idTrasaccion)
+            Dim dt As DataTable = Manager.GetDatatable(idTrasaccion)
             Return dt.Rows.Count > 0
         End Function
 
         Private Sub GenerarInsertValidacionDeCorrelativos(ByVal tabla As String, ByVal resultado As String, ByVal descripcion As String, ByVal empresa As String, ByVal ruta As String, ByVal idTrasaccion As Integer)
-            With CType(Manager, Cytenor.Data.DBManager).Query
+            With Manager.Query
                 .Insert("SYSTEM_COMPANY_ID", empresa)
                 .Insert("ROUTE_ID", ruta)
                 ' Each incidence row takes its key from the s_validate_docs_result sequence.
-                .Insert("DOC_ENTRY", CType(Manager, Cytenor.Data.DBManager).GetSequenceValue("s_validate_docs_result"))
+                .Insert("DOC_ENTRY", Manager.GetSequenceValue("s_validate_docs_result"))
                 .Insert("TABLE_ID", tabla)
                 .Insert("STATUS", resultado)
                 .Insert("MESSAGE", descripcion)
@@ -228,7 +228,7 @@ Namespace Util
                 .From("T_VALIDATE_DOCS_RESULT")
             End With
 
-            CType(Manager, Cytenor.Data.DBManager).ExecuteNonQuery(idTrasaccion)
+            Manager.ExecuteNonQuery(idTrasaccion)
         End Sub
 
         'Escapa las comillas simples de un valor que se coloca dentro de una cadena sql
