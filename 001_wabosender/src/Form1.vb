@@ -245,10 +245,9 @@ Public Class Form1
          EnableVisualStyles()
 			Application.Run(New Form1)
 		Catch ex As Exception
-			Dim err As Exception = ex
-         MessageBox.Show("Error no capturado: " & err.Message & vbCrLf & err.StackTrace, "Contar palabras en ficheros", _
+         MessageBox.Show("Error no capturado: " & ex.Message & vbCrLf & ex.StackTrace, "Contar palabras en ficheros", _
                   MessageBoxButtons.OK, MessageBoxIcon.Warning)
-         util.Helper.RegistrarError("Error no capturado: " & err.Message & vbCrLf & err.StackTrace, System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, New eSFA.Data.DBManager)
+         util.Helper.RegistrarError("Error no capturado: " & ex.Message & vbCrLf & ex.StackTrace, System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, New eSFA.Data.DBManager)
       End Try
    End Sub
 
