@@ -351,7 +351,6 @@ Public Class Form1
       ' Processing files return to pending only after every temp file has been handled, so a temp
       ' copy is never overwritten by its processing copy.
       If bln Then
-         bln = True
 
          dirInfo = New DirectoryInfo(Path & ProcessingFolder)
          For Each FileInf In dirInfo.GetFiles("*.zip")
