@@ -303,7 +303,7 @@ Public Class Form1
    Private Sub StartRecovery()
       Dim dirInfo As DirectoryInfo
       Dim FileInf As FileInfo
-      Dim bln As Boolean
+      Dim blnSuccess As Boolean
 
       ' Blocks re-entry from the timer, the button and Pause, and never runs while Start is
       ' disabled, which means a run is active.
@@ -318,7 +318,7 @@ Public Class Form1
 
       ' Recovery counts as successful only if every move and delete succeeds. One failure leaves
       ' the system paused with the timer off until recovery is run again.
-      bln = True
+      blnSuccess = True
 
       For Each FileInf In dirInfo.GetFiles("*.zip")
 
@@ -330,19 +330,19 @@ Public Class Form1
                   ' After a successful move the source no longer exists. File.Delete does not
                   ' throw for a missing file, so this normally returns True.
                   If Not (DeleteFile(FileInf.FullName)) Then
-                     bln = False
+                     blnSuccess = False
                   End If
-               Else : bln = False
+               Else : blnSuccess = False
                End If
-            Else : bln = False
+            Else : blnSuccess = False
             End If
          Else
             If EnquecueFile(FileInf.FullName, Path & PendingFolder & "\" & FileInf.Name) Then
                If Not (DeleteFile(FileInf.FullName)) Then
-                  bln = False
+                  blnSuccess = False
                End If
             Else
-               bln = False
+               blnSuccess = False
             End If
          End If
 
@@ -350,24 +350,24 @@ Public Class Form1
 
       ' Processing files return to pending only after every temp file has been handled, so a temp
       ' copy is never overwritten by its processing copy.
-      If bln Then
+      If blnSuccess Then
 
          dirInfo = New DirectoryInfo(Path & ProcessingFolder)
          For Each FileInf In dirInfo.GetFiles("*.zip")
             If EnquecueFile(FileInf.FullName, Path & PendingFolder & "\" & FileInf.Name) Then
                If Not (DeleteFile(FileInf.FullName)) Then
-                  bln = False
+                  blnSuccess = False
                End If
             Else
-               bln = False
+               blnSuccess = False
             End If
          Next
       End If
-      BlnPause = Not bln
-      Timer1.Enabled = bln
+      BlnPause = Not blnSuccess
+      Timer1.Enabled = blnSuccess
       BlnInRecovery = False
 
-      If bln Then UpdateText("Proceso de recuperación Finalizado", False)
+      If blnSuccess Then UpdateText("Proceso de recuperación Finalizado", False)
 
    End Sub
 
