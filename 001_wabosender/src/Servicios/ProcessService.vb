@@ -193,12 +193,12 @@ Public Class ProcessService
             If _processDup = "1" Then
                 ' The cleanup runs in its own transaction. It is committed on success; on failure
                 ' it is rolled back and FatalError is raised.
-                Dim num As Integer = dbManager.Transaction.Begin()
-                If EliminarDuplicadosSP(num, dbManager) Then
-                    dbManager.Transaction.Commit(num)
+                Dim intIdTransaccion As Integer = dbManager.Transaction.Begin()
+                If EliminarDuplicadosSP(intIdTransaccion, dbManager) Then
+                    dbManager.Transaction.Commit(intIdTransaccion)
                     RaiseEvent ProcessedFile("Integridad SP Check")
                 Else
-                    dbManager.Transaction.Rollback(num)
+                    dbManager.Transaction.Rollback(intIdTransaccion)
                     RaiseEvent FatalError(" Error SP Integridad ")
                 End If
             End If
@@ -206,7 +206,7 @@ Public Class ProcessService
         End If
     End Function
 
-    Private Function EliminarDuplicadosSP(ByRef num As Integer, ByRef dbManager As DBManager) As Boolean
+    Private Function EliminarDuplicadosSP(ByRef intIdTransaccion As Integer, ByRef dbManager As DBManager) As Boolean
         Try
             ' Only Oracle runs the procedures. Other engines return True, so the caller commits an
             ' empty transaction.
@@ -219,7 +219,7 @@ Public Class ProcessService
                 sb.Append("duplicate_payment;")
                 sb.Append(System.Environment.NewLine)
                 sb.Append("end;")
-                dbManager.ExecuteNonQuery(sb.ToString, num)
+                dbManager.ExecuteNonQuery(sb.ToString, intIdTransaccion)
                 Return True
             End If
             Return True
