@@ -35,7 +35,6 @@ Public Class ProcessService
 
         _processingPath = processingPath
         _processedPath = processedPath
-        _processingPath = processingPath
         _pendingPath = pendingPath
         _errorPath = errorPath
         _tempPath = tempPath
