@@ -153,16 +153,16 @@ Public Class ProcessService
                 End If
 
             Next
-            Dim j As Integer
+            Dim intAlive As Integer
             ' Waits until no worker thread is alive. DoEvents keeps the Windows Forms message loop
             ' running meanwhile, and any exception from it is ignored.
             Do
-                j = 0
+                intAlive = 0
                 For i = 0 To _arrProcFiles.Count - 1
 
 
                     If CType(_arrProcFiles(i), ProcessFileService).CurrentThread.IsAlive Then
-                        j = 1
+                        intAlive = 1
                         Exit For
                     End If
 
@@ -173,7 +173,7 @@ Public Class ProcessService
                 Catch x As Exception
                 End Try
 
-            Loop While j = 1
+            Loop While intAlive = 1
         Else
             ' The zips left in processing wait for the recovery: another pass would only find them again.
             Return ""
