@@ -272,31 +272,31 @@ Namespace Servicios
             System.Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("es-GT")
             Dim ds As DataSet
             Dim location, routeId, sysComId, wareHouseId, sei As String
-            Dim tabla As String = String.Empty
+            Dim paso As String = String.Empty
             Try
-                ' tabla records the step being run, so the error message shows which t_route
+                ' paso records the step being run, so the error message shows which t_route
                 ' column failed to read.
-                tabla = "gdfz" 'getDataSetFromZip
+                paso = "gdfz" 'getDataSetFromZip
                 ds = GetDatasetFromZip()
                 If ds Is Nothing Then
                     Throw New Exception("El archivo esta vacío")
                 End If
                 Dim blnExiste = ds.Tables.Contains("t_route")
                 If blnExiste Then
-                    tabla = "tr"
+                    paso = "tr"
                     With ds.Tables("t_route")
-                        tabla = "sei"
+                        paso = "sei"
                         ' Only the first row is read. An empty t_route or a missing required
                         ' column throws, and the file is handled as invalid content.
                         sei = .Rows(0).Item("sale_employee_id").ToString
-                        tabla = "ri"
+                        paso = "ri"
                         routeId = .Rows(0).Item("route_id").ToString
                         Helper.RouteId = routeId
-                        tabla = "wi"
+                        paso = "wi"
                         wareHouseId = .Rows(0).Item("warehouse_id").ToString
-                        tabla = "lc"
+                        paso = "lc"
                         location = .Rows(0).Item("location").ToString
-                        tabla = "sci"
+                        paso = "sci"
                         sysComId = .Rows(0).Item("system_company_id").ToString
                         ' These three columns are optional and become empty strings when absent.
                         Helper.Condominium = If(.Rows(0).Table.Columns.Contains("condominium_id"), .Rows(0).Item("condominium_id").ToString, "")
@@ -314,7 +314,7 @@ Namespace Servicios
                     Exit Sub
                 End If
             Catch ex As Exception
-                RaiseEvent ErrorFile(FileInfo.Name & " Contenido de Archivo no valido " & tabla & " " & ex.Message)
+                RaiseEvent ErrorFile(FileInfo.Name & " Contenido de Archivo no valido " & paso & " " & ex.Message)
                 ' Invalid content does not go straight to ErrorPath. AcondicionarArchivo keeps it
                 ' in place until the retry limit is reached.
                 AcondicionarArchivo()
