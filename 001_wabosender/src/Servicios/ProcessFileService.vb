@@ -200,9 +200,8 @@ Namespace Servicios
             Dim csZip As New C1.C1Zip.C1ZipFile
             csZip.Password = "ZIP_PASSWORD_PLACEHOLDER"
             Dim dsDatos As DataSet = Nothing
-            Dim strFuente As String = FileInfo.FullName
             Dim intI As Int32
-            csZip.Open(strFuente)
+            csZip.Open(FileInfo.FullName)
             If (csZip.Entries.Count > 0) Then
                 For intI = 0 To csZip.Entries.Count - 1
                     ' Each matching entry replaces dsDatos, so the last one in the archive wins.
