@@ -133,9 +133,9 @@ Namespace Servicios
                         System.IO.File.Move(FileInfo.FullName, ErrorPath & FileInfo.Name)
                         _lsIntentosXArchivo.Remove(FileInfo.Name)
                     Else
-                        Dim aux As Nodo
-                        aux = _lsIntentosXArchivo(FileInfo.Name)
-                        aux.NumeroVeces += 1
+                        Dim objNodo As Nodo
+                        objNodo = _lsIntentosXArchivo(FileInfo.Name)
+                        objNodo.NumeroVeces += 1
                         ' The move to ErrorPath and back leaves the file where it was, so it is
                         ' picked up again on a later pass.
                         System.IO.File.Move(FileInfo.FullName, ErrorPath & FileInfo.Name)
@@ -196,7 +196,7 @@ Namespace Servicios
 
             ' A GUID name keeps extractions into the shared ProcessingPath from colliding. The
             ' extracted XML is deleted as soon as it has been read.
-            Dim xmlPrefix As String = "{" & System.Guid.NewGuid.ToString & "}.xml"
+            Dim xmlFileName As String = "{" & System.Guid.NewGuid.ToString & "}.xml"
             Dim csZip As New C1.C1Zip.C1ZipFile
             csZip.Password = "ZIP_PASSWORD_PLACEHOLDER"
             Dim dsDatos As DataSet = Nothing
@@ -207,10 +207,10 @@ Namespace Servicios
                     ' Each matching entry replaces dsDatos, so the last one in the archive wins.
                     ' The name test is a substring match, not a suffix check.
                     If csZip.Entries(intI).FileName.Contains(".xml") OrElse csZip.Entries(intI).FileName.Contains("eXF.a") Then
-                        csZip.Entries.Extract(intI, ProcessingPath + xmlPrefix)
+                        csZip.Entries.Extract(intI, ProcessingPath + xmlFileName)
                         dsDatos = New DataSet()
-                        dsDatos.ReadXml(ProcessingPath + xmlPrefix)
-                        System.IO.File.Delete(ProcessingPath + xmlPrefix)
+                        dsDatos.ReadXml(ProcessingPath + xmlFileName)
+                        System.IO.File.Delete(ProcessingPath + xmlFileName)
                     Else
                         Dim filePath As String = csZip.Entries(intI).FileName
                         ' Only the part after the last slash is kept, so no entry is written
