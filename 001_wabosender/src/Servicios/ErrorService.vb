@@ -32,7 +32,7 @@ Public Class ErrorService
 
     Private Function CreateInsertStatment(ByVal strErrDesc As String) As String
         Dim sbInsert As New StringBuilder
-        Dim lngErrorID As String = Manager.GetSequenceValue("S_PROC_ERROR")
+        Dim strErrorId As String = Manager.GetSequenceValue("S_PROC_ERROR")
 
         ' Single quotes are removed because the description is placed inside a quoted SQL literal,
         ' where a quote would end the literal early.
@@ -45,7 +45,7 @@ Public Class ErrorService
         sbInsert.Append("', ")
         sbInsert.Append("#SYSDATE# ")
         sbInsert.Append(", ")
-        sbInsert.Append(lngErrorID)
+        sbInsert.Append(strErrorId)
         sbInsert.Append(") ")
 
         Return sbInsert.ToString()
