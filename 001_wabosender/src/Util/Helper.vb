@@ -101,8 +101,7 @@ Namespace Util
         ''' </summary>
         Public Shared Function MaximoProcesos() As Integer
             Try
-                Dim n As Integer = CInt(System.Configuration.ConfigurationManager.AppSettings("max_process"))
-                Return n
+                Return CInt(System.Configuration.ConfigurationManager.AppSettings("max_process"))
             Catch ex As Exception
                 Return 10
             End Try
