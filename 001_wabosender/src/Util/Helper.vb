@@ -192,8 +192,8 @@ Namespace Util
 
 
             If System.Configuration.ConfigurationManager.AppSettings("FailureLog").ToString() = "1" Then
-                Dim f As New Servicios.FailureLog(man)
-                eventId = f.SaveFailureLog(lastQuery, eventDate, exceptionMessage, exceptionType, originApp, originMethod, nativeErrorCode)
+                Dim failureLog As New Servicios.FailureLog(man)
+                eventId = failureLog.SaveFailureLog(lastQuery, eventDate, exceptionMessage, exceptionType, originApp, originMethod, nativeErrorCode)
             End If
 
 
