@@ -297,9 +297,9 @@ Namespace Util
             ' remove. With nothing missing, " " becomes empty and no incidence is written. With 5
             ' and 7 missing, " 5,7," becomes " 5,7".
             Dim pendientes As New StringBuilder(" ")
-            For Each checkpoint As DataRow In dataRowCollection
-                If Not ExisteElDocumento(checkpoint, idTransaccion, table) Then
-                    pendientes.Append(checkpoint("doc_num").ToString() & ",")
+            For Each detalle As DataRow In dataRowCollection
+                If Not ExisteElDocumento(detalle, idTransaccion, table) Then
+                    pendientes.Append(detalle("doc_num").ToString() & ",")
                 End If
             Next
             pendientes.Length -= 1
