@@ -860,7 +860,9 @@ Namespace Servicios
                         For Each rowPOP As DataRow In invXCust.Tables("t_customer_pop").Rows
                             Try
                                 sql = GetTCustomerPOPSql(sb, rowPOP, tran)
-                                Manager.ExecuteNonQuery(sql, tran)
+                                If sql IsNot Nothing Then
+                                    Manager.ExecuteNonQuery(sql, tran)
+                                End If
                             Catch ex As Exception
                                 RaiseEvent OcurrioUnError(Me.FileInfo.Name & " Error al sincronizar POP: " & sql & " " & ex.Message)
                                 Throw

@@ -113,6 +113,18 @@ Public Class ClientesTests
         Dim antes As String = Lista(Pop)
         Errado(ConFila(ds, "t_customer_pop", "customer_id", "C7P3", "system_company_id", EmpresaLarga, "item_id", "P9", "status", "NEW"))
         Assert.Equal(antes, Lista(Pop))
+
+        ' With stodbase set, NEW rows are written with their operation and user, and the package is not flagged.
+        Dim sto As DataSet = NuevoPaquete("R7J", "inventory_task")
+        Tabla(sto, "t_customer_pop", "operation_id, user_id, customer_id, system_company_id, item_id, description, warehouse_id, status, on_hand:n, last_date:d, lot_id, initial_on_hand:n, initial_date:d",
+              {"201", "U7", "C7P4", "E7I", "P1", "Cartel", "B01", "NEW", 2}, {"202", "U7", "C7P4", "E7I", "P2", "Hielera", "B01", "NEW", 3})
+        Ajuste("stodbase", "cSTO")
+        Try
+            Enviar(sto)
+        Finally
+            Ajuste("stodbase", "")
+        End Try
+        Assert.Equal("201 U7 P1 2|202 U7 P2 3", Lista("select operation_id || ' ' || user_id || ' ' || item_id || ' ' || round(on_hand) from t_customer_pop where customer_id = 'C7P4' order by 1"))
     End Sub
 
     <Fact>
